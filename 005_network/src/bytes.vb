@@ -1,0 +1,35 @@
+Option Explicit On
+Option Strict On
+
+''' <summary>
+''' Byte block built on memblock.
+''' </summary>
+Public Class bytes
+    Inherits memblock(Of Byte)
+
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    Public Sub New(ByVal value As bytes)
+        MyBase.New(value)
+    End Sub
+
+    Public Sub New(ByVal value() As Byte)
+        MyBase.New(value)
+    End Sub
+
+    Public Sub New(ByVal value() As Byte, ByVal index As Integer, ByVal length As Integer)
+        ' The Integer index and length are widened to Long for the base constructor.
+        MyBase.New(value, CLng(index), CLng(length))
+    End Sub
+
+    ''' <summary>
+    ''' Copies through the bytes copy constructor so the clone stays a bytes.
+    ''' </summary>
+    Protected Friend Overrides Function CloneImpl() As Object
+        Dim result As bytes = Nothing
+        result = New bytes(Me)
+        Return result
+    End Function
+End Class
