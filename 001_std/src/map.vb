@@ -45,13 +45,16 @@ Partial Public Class map(Of keyType As IComparable, valueType)
     ''' <returns>a released pointer to new value, don't write to it.</returns>
     Overridable Shadows Function insert(ByVal key As keyType, ByVal value As valueType) As iterator
         Dim node As New node(make_pair(key, value))
-        Return insert(node)
+        Return MyBase.insert(node)
     End Function
     Overridable Shadows Function [erase](ByVal key As keyType) As Boolean
 
         ' The probe's value is Nothing because only _sign and key are compared.
         Return MyBase.erase(make_pair(key, Nothing))
 
+    End Function
+    Shadows Function [erase](ByVal it As iterator) As Boolean
+        Return MyBase.erase(it)
     End Function
 
 

@@ -55,6 +55,16 @@ Partial Public Class xtree(Of keyType As IComparable)
 			Return +this.p
 		End Operator
 
+		Public Shared Operator +(ByVal this As iterator, ByVal steps As Integer) As iterator
+			Return CType(this.moved(steps), iterator)
+		End Operator
+
+		Public ReadOnly Property data As keyType
+			Get
+				Return +Me
+			End Get
+		End Property
+
 		'抽象
 		Protected Overrides Function generateInstance() As pointer(Of node)
 			Return New iterator()

@@ -169,7 +169,7 @@ Public Class slice
       ' an append so this holds.
       assert(atoms.find(key) = atoms.end, "found an existing key from atoms")
 
-      Dim a As atom = atoms.get_data(key)
+      Dim a As atom = atoms.data(key)
       copy(a.key, key)
       copy(a.valuelength, x)
       copy(a.valuestart, CULng(reader.BaseStream.Position))
@@ -243,7 +243,7 @@ failed:
 
   End Function
 
-  Public Function open() As Boolean
+  Public Function open() As Boolean Implements storageInterface.open
     
     assert(lock.WaitOne = true, "cannot lock mutex when open")
 
@@ -339,7 +339,7 @@ failed:
 
   End Sub
 
-  Public Function close() As Boolean
+  Public Function close() As Boolean Implements storageInterface.close
 
     If healthImpl(false) Then
      
@@ -364,7 +364,7 @@ failed:
   End Sub
 
   '从 slice 中读取某个 key 对应的值
-  Public Function read(ByVal key As String , byref buff As bytes) As Boolean
+  Public Function read(ByVal key As String , byref buff As bytes) As Boolean Implements storageInterface.read
 
     On Error Resume Next
 
@@ -422,7 +422,7 @@ failed:
   End Function
 
   '向 slice 写入 key/value
-  Public Function write(ByVal key As String, ByVal buff As bytes) As Boolean
+  Public Function write(ByVal key As String, ByVal buff As bytes) As Boolean Implements storageInterface.write
 
     On Error Resume Next
 
@@ -487,7 +487,7 @@ failed:
 
       '创建一个新的首部
       Dim h As atom = nothing
-      h = atoms.get_data(key)
+      h = atoms.data(key)
       copy(h.key, key)
       h.valuelength = CULng(buff.size)
 
@@ -639,7 +639,7 @@ failed:
   End Function
 
   '删除 slice 中 key 对应的 key/value 数据对
-  Public Function delete(ByVal key As String) As Boolean
+  Public Function delete(ByVal key As String) As Boolean Implements storageInterface.delete
 
     On Error Resume Next
 
@@ -761,7 +761,7 @@ failed:
   End Function
 
   '检查指定的 key 的 value 是否存在
-  Public Function seek(ByVal key As String) As Boolean
+  Public Function seek(ByVal key As String) As Boolean Implements storageInterface.seek
 
     If health() = False Then
 
@@ -782,7 +782,7 @@ failed:
   End Function
 
   '检查 slice 是否爆满
-  Public Function full() As Boolean
+  Public Function full() As Boolean Implements storageInterface.full
 
     On Error Resume Next
 
@@ -806,7 +806,7 @@ failed:
   End Function
 
   '列出 slice 中的所有 key
-  Public Function list(byref keys As vector(Of String)) As Boolean
+  Public Function list(byref keys As vector(Of String)) As Boolean Implements storageInterface.list
 
     On Error Resume Next
 
@@ -880,25 +880,25 @@ failed:
   End Function
 
   '检查 slice 是否处于健康状态
-  Public Function health() As Boolean
+  Public Function health() As Boolean Implements storageInterface.health
 
     Return healthImpl()
     
   End Function
 
-  Public Function modify(ByVal key As String, ByVal buff As bytes) As Boolean
+  Public Function modify(ByVal key As String, ByVal buff As bytes) As Boolean Implements storageInterface.modify
 
     assert(False, "do not support modify in one slice.")
 
   End Function
 
-  Public Function capacity(ByRef cap As ULong) As Boolean 
+  Public Function capacity(ByRef cap As ULong) As Boolean Implements storageInterface.capacity
 
     assert(false, "do not support capacity check to single slice.")
 
   End Function
 
-  Public Function status(ByRef allSlicesCount As ULong, ByRef unhealthSlicesCount As ULong) As Boolean
+  Public Function status(ByRef allSlicesCount As ULong, ByRef unhealthSlicesCount As ULong) As Boolean Implements storageInterface.status
 
     '单个 slice 的 status 检查应该已 nettalk 中相应的服务实体来做
     assert(false, "do not support status check to single slice.")
@@ -908,7 +908,7 @@ failed:
   ''' <summary>
   ''' Adds up value bytes only, not key headers. An empty slice gives 0.
   ''' </summary>
-  Public Function valuesize(byref size As ULong) As Boolean
+  Public Function valuesize(byref size As ULong) As Boolean Implements storageInterface.valuesize
 
     size = 0
 
@@ -931,7 +931,7 @@ failed:
 
   End Function
 
-  Public Function sizeof(ByVal key As String, ByRef size As ULong) As Boolean
+  Public Function sizeof(ByVal key As String, ByRef size As ULong) As Boolean Implements storageInterface.sizeof
 
     Dim b As Boolean = false
     Dim a As atom = nothing

@@ -1,6 +1,5 @@
 Imports driveScan
 Imports storoom
-Imports slice = storoom.storageInterface
 
 ''' <summary>
 ''' Keeps one slice per file in the datapath folder, opens them all at start and adds new slices

@@ -1,6 +1,5 @@
 Imports std
 Imports storoomc
-Imports ueh = unhandledException.UnhandledExceptionDelegate
 
 Public Class stornode
   Implements storageInterface
@@ -369,7 +368,7 @@ Public Module storoom
     shutdown()
     consoleExtHandleFinish()
   End Sub
-  Public unhandledExceptionHandle As New ueh(AddressOf unhandledException)
+  Public unhandledExceptionHandle As New Global.unhandledException.UnhandledExceptionDelegate(AddressOf unhandledException)
   Public Sub unhandledException(ByVal ex As System.Exception)
     shutdown()
   End Sub

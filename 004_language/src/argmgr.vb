@@ -69,7 +69,7 @@ Public Class argmgr
       value = Nothing
       Return False
     Else
-      strcpy(value, cur.data.second.at(0))
+      copy(value, cur.data.second.at(0))
       Return True
     End If
   End Function

@@ -6,7 +6,7 @@ Public Class autoflushFileStream2 : Inherits autoflushFileStream
   Private timer3Index As Guid
   Public Sub New(ByVal file As String, ByVal mode As IO.FileMode, Optional ByVal access As IO.FileAccess = IO.FileAccess.ReadWrite, Optional ByVal share As IO.FileShare = IO.FileShare.Read, Optional ByVal bufferSize As Integer = 4096, Optional ByVal useAsync As Boolean = False)
     MyBase.New(file, mode, access, share, bufferSize, useAsync)
-    tick1s.addcall(AddressOf autoflush)
+    timer3Index = tick1s.addcall(AddressOf autoflush)
   End Sub
   Public Overridable Sub autoflush()
     flush()

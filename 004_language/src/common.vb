@@ -29,7 +29,7 @@ Public Module common
           ' Replacement text is skipped and never rescanned, so a->b then b->c turns "a" into "b".
           While i < strlen(str)
             For j = 0 To trans.Length - 1
-              If strsame(str, i, trans(j).first, , translenvec.at(j), False) Then
+              If strsame(str, i, trans(j).first, 0, translenvec.at(j), False) Then
                 str = strleft(str, i) & trans(j).second & strright(str, strlen(str) - i - translenvec.at(j))
                 i += strlen(trans(j).second)
                 Exit For

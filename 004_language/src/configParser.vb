@@ -183,7 +183,7 @@ Public Class configParser
     ''' </summary>
     Public Function registerEnvironments(ByVal envs As vector(Of String)) As Boolean
         If envs IsNot Nothing Then
-            Dim i As Integer
+            Dim i As Long
             Dim ret As Boolean = True
             For i = 0 To envs.size - 1
                 ret = ret And registerEnvironment(envs.at(i))

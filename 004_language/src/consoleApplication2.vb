@@ -6,7 +6,7 @@ Public Module consoleApplication2
     Private Sub adderrorhandleflushcall()
         ' Adds a periodic errorHandle flush to timer3. The returned Guid is kept so finishmain can
         ' remove this call.
-        errorhandleflushTimer3Index = timer3.addcall(AddressOf errorHandle.errorHandle.flush, 1000UL * 30)
+        errorhandleflushTimer3Index = timer3.addcall(AddressOf errorHandle.errorHandle.flush, 1000UL * 30UL)
         assert(errorhandleflushTimer3Index <> Nothing, "cannot add errorhandle flush call to timer3.")
     End Sub
     Public Sub startmain()

@@ -117,22 +117,22 @@ Public Module httpUtils
         If responseMemoryStream IsNot Nothing Then
             closestream(responseStream)
             responseStream = responseMemoryStream
-            Dim pageEncoding As Encoding = Nothing
+            Dim pageEncoding As System.Text.Encoding = Nothing
             If pageEncoding Is Nothing Then
                 Dim charset As String = Nothing
                 ' A second stream over the same bytes is used because responseMetaCharSet reads
                 ' from its stream and hands its reader to closestream.
                 responseMemoryStream = New MemoryStream(bytes.data)
                 If responseMetaCharSet(responseMemoryStream, charset) Then
-                    pageEncoding = Encoding.GetEncoding(charset)
+                    pageEncoding = System.Text.Encoding.GetEncoding(charset)
                 End If
                 closestream(responseMemoryStream)
             End If
             If pageEncoding Is Nothing Then
-                pageEncoding = Encoding.GetEncoding(response.ContentEncoding)
+                pageEncoding = System.Text.Encoding.GetEncoding(response.ContentEncoding)
             End If
             If pageEncoding Is Nothing Then
-                pageEncoding = Encoding.GetEncoding(response.CharacterSet)
+                pageEncoding = System.Text.Encoding.GetEncoding(response.CharacterSet)
             End If
             Dim sr As StreamReader = Nothing
             If pageEncoding IsNot Nothing Then
@@ -152,7 +152,7 @@ Public Module httpUtils
         response.Close()
         readHttpResponseWithEncodingCheck = False
     End Function
-    Public Function readHttpResponse(ByVal response As HttpWebResponse, ByRef result As String, ByVal address As String, Optional ByVal encoding As Encoding = Nothing) As Boolean
+    Public Function readHttpResponse(ByVal response As HttpWebResponse, ByRef result As String, ByVal address As String, Optional ByVal encoding As System.Text.Encoding = Nothing) As Boolean
         Dim responseStream As Stream = Nothing
         ' Only gzip is decompressed here; any other Content-Encoding is read as it comes.
         If strsame(response.ContentEncoding, gzipCompress, False) Then
@@ -178,7 +178,7 @@ Public Module httpUtils
         End If
     End Function
 
-    Public Function readHttpWeb(ByVal address As String, ByRef result As String, Optional ByVal encoding As Encoding = Nothing, Optional ByVal useProxy As Boolean = False, Optional ByVal proxy As String = Nothing, Optional ByVal requestTimes As Integer = 5, Optional ByRef requestAddress As String = Nothing, Optional ByRef responseAddress As String = Nothing) As Boolean
+    Public Function readHttpWeb(ByVal address As String, ByRef result As String, Optional ByVal encoding As System.Text.Encoding = Nothing, Optional ByVal useProxy As Boolean = False, Optional ByVal proxy As String = Nothing, Optional ByVal requestTimes As Integer = 5, Optional ByRef requestAddress As String = Nothing, Optional ByRef responseAddress As String = Nothing) As Boolean
         On Error Resume Next
         Dim server As HttpWebResponse = Nothing
         Dim i As Integer

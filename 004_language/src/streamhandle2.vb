@@ -1,4 +1,4 @@
-Module streamhandle2
+Public Module streamhandle2
 
     Public Delegate Sub readsingleDelegate(ByVal d As Byte)
     Public Delegate Sub readmultiDelegate(ByVal d() As Byte, ByVal start As Long, ByVal count As Long)

@@ -158,6 +158,39 @@ Public Module _errorHandle
 End Module
 
 Namespace errorHandle
+    ''' <summary>
+    ''' Values 1 to 8 follow errorTypeChar; the other names are the callers' words for the same values.
+    ''' </summary>
+    Public Enum errorType
+        application = 1
+        critical
+        exclamation
+        information
+        system
+        warning
+        user
+        other
+        program = application
+        fatal = critical
+        fatalError = critical
+        [error] = critical
+        err = critical
+        litCritical = exclamation
+        noncriticalError = exclamation
+        debug = information
+        notice = information
+        litInfo = information
+        runtime = system
+        interaption = system
+        litWarning = warning
+    End Enum
+
+    Public Enum displayMode
+        console
+        msgbox
+        logOnly
+    End Enum
+
     Public Module errorHandle
         ''' <summary>
         ''' Indexed by errorType 1 to 8; the underscores fill slots 0 and 9.

@@ -8,6 +8,10 @@ Public Class autoflushFileStream
         MyBase.New(path, mode, access, share)
     End Sub
 
+    Public Sub New(ByVal path As String, ByVal mode As System.IO.FileMode, ByVal access As System.IO.FileAccess, ByVal share As System.IO.FileShare, ByVal bufferSize As Integer, ByVal useAsync As Boolean)
+        MyBase.New(path, mode, access, share, bufferSize, useAsync)
+    End Sub
+
     ''' <summary>
     ''' Errors from Flush are ignored so the base Close still runs.
     ''' </summary>

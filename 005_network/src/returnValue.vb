@@ -8,6 +8,8 @@ Public Module _returnValue
         overtime = 0
 
         fail
+        [false] = fail
+        failed = fail
         success = -1
     End Enum
 

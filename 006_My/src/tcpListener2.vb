@@ -14,7 +14,7 @@ Public Class tcpListener2
     ''' Binds to every local interface.
     ''' </summary>
     Public Sub New(ByVal port As Int32)
-        MyBase.New(IPAddress.Any, port)
+        MyBase.New(System.Net.IPAddress.Any, port)
     End Sub
 
     Public Sub New(ByVal localaddr As System.Net.IPAddress, ByVal port As Int32)

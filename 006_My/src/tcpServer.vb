@@ -43,7 +43,7 @@ Public Class tcpServer
         Protected Friend _first As Boolean
 
         Public Function remoteAddress() As String
-            Return IPAddress.Parse(remoteIPEndPoint.Address.ToString).ToString
+            Return System.Net.IPAddress.Parse(remoteIPEndPoint.Address.ToString).ToString
         End Function
 
         Public Function remotePort() As Int32
@@ -409,7 +409,7 @@ Public Class tcpServer
             _port = value
 
             ' The new listener binds to every interface and does not listen until start is called.
-            _tcpListener = New tcpListener2(IPAddress.Any, _port)
+            _tcpListener = New tcpListener2(System.Net.IPAddress.Any, _port)
         End Set
     End Property
 
@@ -420,7 +420,7 @@ Public Class tcpServer
         Get
             If _tcpListener IsNot Nothing Then
                 ' Always returns the text of IPAddress.Any, not a specific local address.
-                Return IPAddress.Any.ToString
+                Return System.Net.IPAddress.Any.ToString
             Else
                 Return Nothing
             End If

@@ -1,6 +1,6 @@
 imports std
 
-namespace storoomc
+namespace Global.storoomc
 
 public interface storageInterface
     function read(byval key as string, byref buff as bytes) as boolean

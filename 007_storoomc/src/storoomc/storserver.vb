@@ -2,7 +2,7 @@ imports nettalk
 imports common
 imports std
 
-namespace storoomc
+namespace Global.storoomc
 
 public class storserver
     protected WithEvents server as tcpServer2 = nothing
