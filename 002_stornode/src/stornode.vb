@@ -63,8 +63,8 @@ Module stornode
   End Sub
 
   Friend Sub shutdownService()
-    server.stop()
-    slicemgr.close()
+    If server IsNot Nothing Then server.stop()
+    If slicemgr IsNot Nothing Then slicemgr.close()
   End Sub
 
   Friend Sub shutdown()

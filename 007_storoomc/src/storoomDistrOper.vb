@@ -334,7 +334,7 @@ Public Class storoomDistrOper
         slicesCleanerThread = Nothing
 
         Dim arg As Boolean = False
-        Dim rtn As Boolean = False
+        Dim rtn As Boolean = True
         If Not distrOperation(Of closeInfo, Boolean, Boolean)(arg, rtn, AddressOf closeInfo.createInfo, slices) Then
             raiseError("cannot finish distrOperation when close", errorHandle.errorType.warning, ChrW(0), False, 0)
             Return False
@@ -350,7 +350,7 @@ Public Class storoomDistrOper
 
     Protected Function open(ByVal slices As vector(Of storageInterface)) As Boolean
         Dim arg As Boolean = False
-        Dim rtn As Boolean = False
+        Dim rtn As Boolean = True
         If Not distrOperation(Of openInfo(Of Boolean), Boolean, Boolean) _
                             (arg, rtn, AddressOf openInfo(Of Boolean).createInfo, slices) Then
             raiseError("cannot finish distrOperation when open", errorHandle.errorType.warning, ChrW(0), False, 0)
@@ -776,6 +776,13 @@ Public Class storoomDistrOper
     Protected Class closeInfo
         Inherits distrInfo(Of Boolean, Boolean)
 
+        Public Overrides Function finishOperation(ByRef rtn As Boolean) As Boolean
+            If Not result Then
+                rtn = False
+            End If
+            Return True
+        End Function
+
         Public Overrides Function operationImpl() As Boolean
             Return slice.close()
         End Function
@@ -787,6 +794,13 @@ Public Class storoomDistrOper
 
     Protected Class openInfo(Of argType)
         Inherits distrInfo(Of argType, Boolean)
+
+        Public Overrides Function finishOperation(ByRef rtn As Boolean) As Boolean
+            If Not result Then
+                rtn = False
+            End If
+            Return True
+        End Function
 
         Public Overrides Function operationImpl() As Boolean
             Dim rtn As Boolean = slice.open()

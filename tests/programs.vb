@@ -1,0 +1,90 @@
+Imports System.IO
+Imports System.Net.Sockets
+
+''' <summary>
+''' Starts the node and room programs as the README does, each in a folder of its own on a free
+''' port of 127.0.0.1, and stops them with SIGTERM.
+''' </summary>
+Public Module programs
+    Public Const host As String = "127.0.0.1"
+
+    Public Function freePort() As Integer
+        Dim l As New TcpListener(System.Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim p As Integer = CType(l.LocalEndpoint, System.Net.IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    Public Function newFolder() As String
+        Dim d As String = Path.Combine(Path.GetTempPath(), "storoom-tests", Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(d)
+        Return d
+    End Function
+
+    Public Function nodeIni(ByVal port As Integer) As String
+        Return "[stornode]" + vbLf + "port=" + CStr(port) + vbLf + "datapath=.\data" + vbLf
+    End Function
+
+    ''' <summary>
+    ''' Runs name.exe (stornode or storoom) in folder with name.ini holding ini; its console goes
+    ''' to folder/out.txt.
+    ''' </summary>
+    Public Function start(ByVal name As String, ByVal folder As String, ByVal ini As String) As Process
+        If ini IsNot Nothing Then
+            File.WriteAllText(Path.Combine(folder, name + ".ini"), ini)
+        End If
+        Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name + ".exe")
+        Dim psi As New ProcessStartInfo("sh", "-c ""exec mono '" + exe + "' > out.txt 2>&1""")
+        psi.WorkingDirectory = folder
+        psi.UseShellExecute = False
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        Return Process.Start(psi)
+    End Function
+
+    Public Function listening(ByVal port As Integer, Optional ByVal timeoutMs As Integer = 30000) As Boolean
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        While sw.ElapsedMilliseconds < timeoutMs
+            Try
+                Using c As New TcpClient()
+                    c.Connect(host, port)
+                    Return True
+                End Using
+            Catch ex As SocketException
+                Threading.Thread.Sleep(200)
+            End Try
+        End While
+        Return False
+    End Function
+
+    Public Function startNode(ByVal port As Integer, Optional ByVal folder As String = Nothing) As Process
+        If folder Is Nothing Then
+            folder = newFolder()
+        End If
+        Dim p As Process = start("stornode", folder, nodeIni(port))
+        Check.True(listening(port), "node did not listen on " + CStr(port))
+        Return p
+    End Function
+
+    ''' <summary>
+    ''' SIGTERM, then the exit code; a program still running after 30 seconds is killed.
+    ''' </summary>
+    Public Function terminate(ByVal p As Process) As Integer
+        If Not p.HasExited Then
+            Mono.Unix.Native.Syscall.kill(p.Id, Mono.Unix.Native.Signum.SIGTERM)
+            If Not p.WaitForExit(30000) Then
+                p.Kill()
+                p.WaitForExit()
+            End If
+        End If
+        Return p.ExitCode
+    End Function
+
+    Public Function text(ByVal s As String) As bytes
+        Return New bytes(encoding.encoding.utf8.GetBytes(s))
+    End Function
+
+    Public Function text(ByVal b As bytes) As String
+        Return encoding.encoding.utf8.GetString(b.data, 0, CInt(b.size))
+    End Function
+End Module
