@@ -26,6 +26,17 @@ Public Module programs
         Return "[stornode]" + vbLf + "port=" + CStr(port) + vbLf + "datapath=.\data" + vbLf
     End Function
 
+    Public Function roomIni(ByVal port As Integer, ByVal seektype As String, ByVal ParamArray nodePorts() As Integer) As String
+        Dim names As New List(Of String)()
+        Dim s As String = "[storoom]" + vbLf + "port=" + CStr(port) + vbLf + "seektype=" + seektype + vbLf +
+            "talkHoldtime=3000" + vbLf + "distributeOperationHoldtime=8000" + vbLf
+        For Each p As Integer In nodePorts
+            names.Add("n" + CStr(p))
+            s += "machineaddress_n" + CStr(p) + "=" + host + vbLf + "machineport_n" + CStr(p) + "=" + CStr(p) + vbLf
+        Next
+        Return s + "machinelist=" + String.Join(",", names) + vbLf
+    End Function
+
     ''' <summary>
     ''' Runs name.exe (stornode or storoom) in folder with name.ini holding ini; its console goes
     ''' to folder/out.txt.
@@ -63,6 +74,15 @@ Public Module programs
         End If
         Dim p As Process = start("stornode", folder, nodeIni(port))
         Check.True(listening(port), "node did not listen on " + CStr(port))
+        Return p
+    End Function
+
+    Public Function startRoom(ByVal ini As String, ByVal port As Integer, Optional ByVal folder As String = Nothing) As Process
+        If folder Is Nothing Then
+            folder = newFolder()
+        End If
+        Dim p As Process = start("storoom", folder, ini)
+        Check.True(listening(port), "room did not listen on " + CStr(port))
         Return p
     End Function
 

@@ -153,6 +153,7 @@ Public Partial Class nodes_fixpoint
                 slice = listvect.at(ii)
                 If slice IsNot Nothing AndAlso Not slice.full() Then
                     If slice.write(key, buff) Then
+                        cacheUpdater.write(key, buff)
                         Return True ' every time we add a new key, write function will write to the first node in vector<storageInterface>. cache doesn't store the full node.
                     End If
                 End If
@@ -244,11 +245,10 @@ Public Partial Class nodes_fixpoint
         End If
     End Function
     ''' <summary>
-    ''' The key is converted with CUInt to pick a per-key mutex, so a key that is not an
-    ''' unsigned integer throws before any lock is taken.
+    ''' The key's signing picks a per-key mutex, as in the base modify.
     ''' </summary>
     Public Overrides Function modify(ByVal key As String, ByVal buff As bytes) As Boolean
-        assert(modifying.data(CUInt(key)).WaitOne(), "cannot lock mutex to modify key " + key)
+        assert(modifying.data(CUInt(signing(key) Mod maxModifyingMutexCount)).WaitOne(), "cannot lock mutex to modify key " + key)
         Dim modifySlice As storageInterface
         modifySlice = Nothing
         Dim listvect As vector(Of storageInterface) = Nothing
@@ -267,7 +267,7 @@ Public Partial Class nodes_fixpoint
             End If
         End If
         ' Releases the same mutex taken above.
-        modifying.data(CUInt(key)).ReleaseMutex()
+        modifying.data(CUInt(signing(key) Mod maxModifyingMutexCount)).ReleaseMutex()
         Return result
     End Function
     Public Overrides Function sizeof(ByVal key As String, ByRef size As ULong) As boolean
