@@ -1,6 +1,6 @@
 ' Stand-in for kernel32's SetConsoleCtrlHandler and GetShortPathName, which Mono on Linux does not
-' have. Ctrl+C comes from Console.CancelKeyPress, SIGTERM from Mono.Unix.UnixSignal; a short path
-' is the path itself.
+' have. Ctrl+C (SIGINT) and SIGTERM come from Mono.Unix.UnixSignal, with or without a terminal; a
+' short path is the path itself.
 Imports System.Text
 Imports System.Threading
 Imports Mono.Unix
@@ -16,13 +16,12 @@ Public Class winapi
         If handler Is Nothing OrElse Not add Then
             Return False
         End If
-        AddHandler Console.CancelKeyPress,
-            Sub(sender As Object, e As ConsoleCancelEventArgs) e.Cancel = handler(CTRL_C_EVENT)
-        Dim term As New UnixSignal(Signum.SIGTERM)
+        Dim signals() As UnixSignal = {New UnixSignal(Signum.SIGINT), New UnixSignal(Signum.SIGTERM)}
         Dim t As New Thread(Sub()
-                                While term.WaitOne()
-                                    term.Reset()
-                                    handler(CTRL_CLOSE_EVENT)
+                                While True
+                                    Dim i As Integer = UnixSignal.WaitAny(signals)
+                                    signals(i).Reset()
+                                    handler(If(i = 0, CTRL_C_EVENT, CTRL_CLOSE_EVENT))
                                 End While
                             End Sub)
         t.IsBackground = True

@@ -87,17 +87,33 @@ Public Module programs
     End Function
 
     ''' <summary>
-    ''' SIGTERM, then the exit code; a program still running after 30 seconds is killed.
+    ''' SIGTERM (or the signal given), then the exit code; a program still running after 30 seconds
+    ''' is killed.
     ''' </summary>
-    Public Function terminate(ByVal p As Process) As Integer
+    Public Function terminate(ByVal p As Process, Optional ByVal signal As Mono.Unix.Native.Signum = Mono.Unix.Native.Signum.SIGTERM) As Integer
         If Not p.HasExited Then
-            Mono.Unix.Native.Syscall.kill(p.Id, Mono.Unix.Native.Signum.SIGTERM)
+            Mono.Unix.Native.Syscall.kill(p.Id, signal)
             If Not p.WaitForExit(30000) Then
                 p.Kill()
                 p.WaitForExit()
             End If
         End If
         Return p.ExitCode
+    End Function
+
+    Public Function logText(ByVal folder As String) As String
+        Return IO.File.ReadAllText(IO.Directory.GetFiles(IO.Path.Combine(folder, "log"))(0))
+    End Function
+
+    Public Function eventually(ByVal f As Func(Of Boolean)) As Boolean
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        While sw.ElapsedMilliseconds < 60000
+            If f() Then
+                Return True
+            End If
+            Threading.Thread.Sleep(500)
+        End While
+        Return False
     End Function
 
     Public Function text(ByVal s As String) As bytes

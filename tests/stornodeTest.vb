@@ -146,7 +146,6 @@ Public Class stornodeLifeTest
         Dim out As String = IO.File.ReadAllText(IO.Path.Combine(folder, "out.txt"))
         Check.Contains("failed to open configfile", out)
         Check.DoesNotContain("Exception", out)
-        Dim log As String = IO.File.ReadAllText(IO.Directory.GetFiles(IO.Path.Combine(folder, "log"))(0))
-        Check.Contains("failed to open configfile", log)
+        Check.Contains("failed to open configfile", logText(folder))
     End Sub
 End Class

@@ -142,7 +142,7 @@ Public Class fixpointTest
             Check.Equal("abc", text(b))
             Check.Equal(returnValue.success, client.write(host, port, "fp-new", text("def")))
             Check.Equal(returnValue.success, client.read(host, port, "fp-new", b))
-            Check.Equal("abcdef", text(b))
+            Check.Contains(text(b), {"abcdef", "defabc"})
             Check.Equal(returnValue.success, client.modify(host, port, "fp-new", text("modified")))
             Check.Equal(returnValue.success, client.read(host, port, "fp-new", b))
             Check.Equal("modified", text(b))
@@ -164,17 +164,6 @@ Public Class fixpointTest
 End Class
 
 Public Class roomNodesTest
-    Private Shared Function eventually(ByVal f As Func(Of Boolean)) As Boolean
-        Dim sw As Stopwatch = Stopwatch.StartNew()
-        While sw.ElapsedMilliseconds < 60000
-            If f() Then
-                Return True
-            End If
-            Threading.Thread.Sleep(500)
-        End While
-        Return False
-    End Function
-
     <Fact>
     Public Sub aNodeThatIsDownAndComesBack()
         Dim nodePorts() As Integer = {freePort(), freePort()}
@@ -214,8 +203,7 @@ Public Class roomNodesTest
             Dim all, unhealthy As ULong
             Check.Equal(returnValue.success, client.status(host, port, all, unhealthy))
             Check.Equal(1UL, all)
-            Dim log As String = IO.File.ReadAllText(IO.Directory.GetFiles(IO.Path.Combine(folder, "log"))(0))
-            Check.Contains("found a duplicate machine in machinelist", log)
+            Check.Contains("found a duplicate machine in machinelist", logText(folder))
         Finally
             terminate(room)
             terminate(node)

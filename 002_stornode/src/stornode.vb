@@ -38,11 +38,11 @@ Module stornode
   End Sub
 
   Friend Sub startService()
-    ' Everything below runs only when config is Nothing; with a config already open this call does
-    ' nothing.
-    If config Is Nothing Then
-      config = New ConfigMonitor
-      If Not config.open(configfile) Then
+    ' The config is made and opened once; on a restart the monitor has already re-read it, and the
+    ' services start again with the new settings.
+    If config Is Nothing OrElse restart Then
+      If config Is Nothing Then config = New ConfigMonitor
+      If Not restart AndAlso Not config.open(configfile) Then
         raiseError("failed to open configfile " & configfile & ", start shutdown", errorHandle.errorType.fatalError, ChrW(0), False, 0)
         shutdown()
       Else
@@ -54,9 +54,7 @@ Module stornode
         slicemgr.distributeOperationHoldtime = config.parameter("stornode", "distributeOperationHoldtime", 48000L)
         slicemgr.start()
 
-        If server Is Nothing Then
-          server = New nodeserver
-        End If
+        server = New nodeserver
         server.start()
       End If
     End If

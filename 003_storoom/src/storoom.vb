@@ -279,10 +279,10 @@ Public Module storoom
   Friend server As roomserver = Nothing
   Friend restart As Boolean = False
   Sub startService()
-    ' Does nothing when config already exists.
-    If config Is Nothing Then
-      config = New configMonitor
-      If Not config.open(configfile) Then
+    ' The config is made and opened once; on a restart the monitor has already re-read it.
+    If config Is Nothing OrElse restart Then
+      If config Is Nothing Then config = New configMonitor
+      If Not restart AndAlso Not config.open(configfile) Then
         _errorHandle.raiseError("failed to open configfile " & configfile & ", start shutdown")
         shutdown()
       Else
@@ -315,10 +315,8 @@ Public Module storoom
           DirectCast(slicemgr, nodes_broadcast).start()
         End If
 
-        ' The server is created once and started on every call.
-        If server Is Nothing Then
-          server = New roomserver
-        End If
+        ' A new server on every start takes the slicemgr of this start.
+        server = New roomserver
         server.start()
       End If
     End If
