@@ -12,8 +12,9 @@ Public Class lifecycleTest
         Dim room As Process = startRoom(roomIni(port, "broadcast", nodePort), port, folder)
         ' The programs take signals once their start is over, a moment after they listen.
         Threading.Thread.Sleep(2000)
-        Check.Equal(0, terminate(room, Signum.SIGTERM))
+        Dim roomExit As Integer = terminate(room, Signum.SIGTERM)
         Check.Equal(0, terminate(node, Signum.SIGINT))
+        Check.Equal(0, roomExit)
         For Each f As String In {nodeFolder, folder}
             Dim log As String = logText(f)
             Check.Contains("storserver.server will be started on port", log)
