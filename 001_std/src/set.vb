@@ -47,7 +47,7 @@ Public Class [set](Of keyType As IComparable)
     Default Public ReadOnly Property data(ByVal index As Int32) As keyType
         Get
             Dim i As iterator
-            i = CType(Me.root, iterator)
+            i = begin()
             i += index
             Return +i
         End Get

@@ -6,7 +6,7 @@ Partial Public MustInherit Class xtree(Of keyType As IComparable)
 
 		''' <summary>
 		''' Only the key is carried over. Child and father links stay unset, and copyTreeByNode
-		''' wires the children.
+		''' wires the children and their fathers.
 		''' </summary>
 		Public Function Clone() As Object Implements System.ICloneable.Clone
 			Dim r As node = Nothing

@@ -185,10 +185,12 @@ Partial Public MustInherit Class xtree(Of keyType As IComparable)
 		End If
 		If source.leftChild IsNot Nothing Then
 			_clone.copy(dest.leftChild, source.leftChild)
+			dest.leftChild.father = dest
 			copyTreeByNode(dest.leftChild, source.leftChild)
 		End If
 		If source.rightChild IsNot Nothing Then
 			_clone.copy(dest.rightChild, source.rightChild)
+			dest.rightChild.father = dest
 			copyTreeByNode(dest.rightChild, source.rightChild)
 		End If
 	End Sub
