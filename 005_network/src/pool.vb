@@ -59,7 +59,7 @@ Public Class pool(Of t)
         ReDim q(count - 1)
         ReDim free(count - 1)
 
-        memset(free, 0, count - 1, True)
+        memset(free, 0, count, True)
         mutex = New Threading.Mutex
     End Sub
 

@@ -50,7 +50,8 @@ public class udpstream
 	end property
 	public overrides  function read(byval buffer() as byte, byval offset as integer, byval count as integer) as integer
 		dim data() as byte = nothing
-		data = client.receive(remoteEP)
+		dim sender as iPEndPoint = nothing
+		data = client.receive(sender)
 		dim readSize as integer = base.min(base.min(count, buffer.length - offset), data.length)
 		base.memcpy(buffer, offset, data, 0, readSize)
 		return readSize
@@ -61,7 +62,7 @@ public class udpstream
 	public overrides  sub setLength(byval value as long)
 	end sub
 	public overrides  sub write(byval buffer() as byte, byval offset as integer, byval count as integer)
-		client.send(buffer, count, remoteEP)
+		client.send(buffer.Skip(offset).Take(count).ToArray(), count, remoteEP)
 	end sub
 	
 end class
