@@ -67,6 +67,7 @@ Public Class stornodeTest
         Check.Equal(returnValue.success, client.delete(host, port, "del-me"))
         Dim b As bytes = Nothing
         Check.Equal(returnValue.fail, client.read(host, port, "del-me", b))
+        Check.Equal(returnValue.fail, client.tryread(host, port, 3, "del-me", b))
         Check.Equal(returnValue.fail, client.delete(host, port, "del-me"))
     End Sub
 
@@ -84,6 +85,25 @@ Public Class stornodeTest
         Check.True(all >= 1UL)
         Check.Equal(0UL, unhealthy)
         Check.Equal(returnValue.success, client.health(host, port))
+    End Sub
+
+    <Fact>
+    Public Sub anUnknownCommandGetsUnk()
+        Dim talk As New tcpTalk()
+        talk.host = host
+        talk.port = port
+        talk.sendData.insert("xyz")
+        Check.True(talk.talk())
+        Check.Equal("unk", talk.receiveData.take(Of String)(0))
+    End Sub
+
+    <Fact>
+    Public Sub aTryCallToNobodyGivesUpWithOvertime()
+        Dim b As bytes = Nothing
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        Check.Equal(returnValue.overtime, client.tryread(host, freePort(), 3, "k", b, 500, 500))
+        Check.True(sw.ElapsedMilliseconds < 3 * 2 * 500 + 2000)
+        Check.True(sw.ElapsedMilliseconds >= 3 * 500)
     End Sub
 
     <Fact>
