@@ -58,9 +58,7 @@ Public Class networkTest
     <Fact>
     Public Sub aGateRelaysToAnotherPort()
         Dim port As Integer = freePort()
-        Dim server As New tcpServer2()
-        AddHandler server.receive, AddressOf answer
-        Check.True(server.start(port))
+        Dim node As Process = startNode(port)
         Dim gate As New tcpTalkGate()
         gate.destaddress = host
         gate.destport = CStr(port)
@@ -71,11 +69,12 @@ Public Class networkTest
             talk.host = host
             talk.port = gatePort
             talk.holdtime = 5000
-            Check.True(request(talk, "via", 1))
-            Check.Equal("VIA", talk.receiveData.take(Of String)(0))
+            talk.sendData.insert("hlt")
+            Check.True(talk.talk())
+            Check.Equal("suc", talk.receiveData.take(Of String)(0))
         Finally
             gate.stop()
-            server.stop()
+            terminate(node)
         End Try
     End Sub
 

@@ -23,7 +23,7 @@ Public Module programs
     End Function
 
     Public Function nodeIni(ByVal port As Integer) As String
-        Return "[stornode]" + vbLf + "port=" + CStr(port) + vbLf + "datapath=.\data" + vbLf
+        Return "[stornode]" + vbLf + "port=" + CStr(port) + vbLf + "datapath=.\data" + vbLf + "talkHoldtime=5000" + vbLf
     End Function
 
     Public Function roomIni(ByVal port As Integer, ByVal seektype As String, ByVal ParamArray nodePorts() As Integer) As String

@@ -11,7 +11,7 @@ Public Class nodeFixture
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        terminate(node)
+        Check.Equal(0, terminate(node))
     End Sub
 End Class
 

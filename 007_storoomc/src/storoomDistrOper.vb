@@ -328,10 +328,11 @@ Public Class storoomDistrOper
     End Function
 
     Protected Function close(ByVal slices As vector(Of storageInterface)) As Boolean
-        ' The cleaner is stopped before the slices close. slicesCleanerThread is used without a
-        ' null check, so close needs start to have run and close not to have run already.
-        slicesCleanerThread.Abort()
-        slicesCleanerThread = Nothing
+        ' The cleaner is stopped before the slices close; a close after a close finds none.
+        If slicesCleanerThread IsNot Nothing Then
+            slicesCleanerThread.Abort()
+            slicesCleanerThread = Nothing
+        End If
 
         Dim arg As Boolean = False
         Dim rtn As Boolean = True
