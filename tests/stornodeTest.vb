@@ -106,16 +106,30 @@ Public Class stornodeTest
         Check.True(sw.ElapsedMilliseconds >= 3 * 500)
     End Sub
 
-    <Fact>
-    Public Sub openAndClose()
-        Check.Equal(returnValue.success, client.close(host, port))
-        Check.Equal(returnValue.success, client.open(host, port))
-        Check.Equal(returnValue.success, client.write(host, port, "oc-after", text("back")))
-        Check.Equal("back", readText("oc-after"))
-    End Sub
 End Class
 
 Public Class stornodeLifeTest
+    <Fact>
+    Public Sub closeThenOpenServesTheSameValues()
+        Dim port As Integer = freePort()
+        Dim node As Process = startNode(port)
+        Try
+            For Each k As String In {"oc1", "oc2", "oc3"}
+                Check.Equal(returnValue.success, client.write(host, port, k, text(k + "v")))
+            Next
+            Check.Equal(returnValue.success, client.close(host, port))
+            Check.Equal(returnValue.success, client.open(host, port))
+            Dim b As bytes = Nothing
+            For Each k As String In {"oc1", "oc2", "oc3"}
+                Check.Equal(returnValue.success, client.read(host, port, k, b))
+                Check.Equal(k + "v", text(b))
+            Next
+            Check.Equal(returnValue.success, client.write(host, port, "oc-after", text("back")))
+        Finally
+            Check.Equal(0, terminate(node))
+        End Try
+    End Sub
+
     <Fact>
     Public Sub retireEmptiesTheNode()
         Dim port As Integer = freePort()

@@ -144,6 +144,16 @@ Public Class slices : Inherits storoomc.storoomDistrOper
 
       ' One slice per listed file at the same index; a null slot is filled or appended, an
       ' existing slice is reused.
+      ' An existing slice keeps its own file, whatever order the folder lists them in.
+      For i As Integer = 0 To Math.Min(CInt(slices.size), flist.Length) - 1
+        If slices.at(i) IsNot Nothing Then
+          Dim j As Integer = Array.IndexOf(flist, IO.Path.Combine(root, IO.Path.GetFileName(CType(slices.at(i), slice).filename)))
+          If j > i Then
+            Dim t As String = flist(i) : flist(i) = flist(j) : flist(j) = t
+          End If
+        End If
+      Next
+
       For i As Integer = 0 To flist.Length - 1
         If slices.at(i) Is Nothing Then
           If Not (slices.size > i) Then
