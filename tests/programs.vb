@@ -116,6 +116,17 @@ Public Module programs
         Return False
     End Function
 
+    ''' <summary>
+    ''' With STOROOM_SCREENSHOT set, saves the display as that PNG file (ImageMagick's import), for a
+    ''' person to look at what a form shows.
+    ''' </summary>
+    Public Sub screenshot()
+        Dim shot As String = Environment.GetEnvironmentVariable("STOROOM_SCREENSHOT")
+        If Not String.IsNullOrEmpty(shot) Then
+            Process.Start("import", "-window root " + shot).WaitForExit(30000)
+        End If
+    End Sub
+
     Public Function text(ByVal s As String) As bytes
         Return New bytes(encoding.encoding.utf8.GetBytes(s))
     End Function

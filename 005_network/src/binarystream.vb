@@ -60,12 +60,14 @@ Public Class binaryStream
             End If
 
             For i = 0 To count - 1
-                ' This uses the offset parameter, not the field.
-                FileGet(Me.filepoint, tmpReadByte, offset + i)
-                If EOF(Me.filepoint) = True Then
+                ' The file position is the field; FileGet counts bytes from 1.
+                If Me.offset + i >= LOF(Me.filepoint) Then
                     Exit For
                 End If
+                FileGet(Me.filepoint, tmpReadByte, Me.offset + i + 1)
+                buffer(offset + i) = tmpReadByte
             Next
+            Me.offset += i
 
             ' Returns how many bytes were fetched before EOF was hit.
             Read = i
@@ -81,9 +83,10 @@ Public Class binaryStream
             Case System.IO.SeekOrigin.Current
                 Me.offset += offset
             Case System.IO.SeekOrigin.End
-                ' A positive offset counts back from the end: LOF 100 with offset 10 gives 90.
-                Me.offset = LOF(filepoint) - offset
+                ' A negative offset counts back from the end: LOF 100 with offset -10 gives 90.
+                Me.offset = LOF(filepoint) + offset
         End Select
+        Return Me.offset
     End Function
 
     Public Overrides Sub SetLength(ByVal value As Long)

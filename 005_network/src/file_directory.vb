@@ -259,7 +259,7 @@ Public Module file_directory
     End Function
 
     Public Function GetShortPathNameEx(ByVal longname As String,
-            ByVal shortname As String) As Boolean
+            ByRef shortname As String) As Boolean
         Dim ps As New System.Text.StringBuilder(260)
         If (winapi.GetShortPathName(longname, ps, ps.MaxCapacity) > 0) Then
             shortname = ps.ToString()

@@ -105,10 +105,10 @@ Public Class memblock(Of valueT As iComparable)
     Public Shared Operator +(ByVal left As memblock(Of valueT), ByVal right() As valueT) As memblock(Of valueT)
         ' Appends in place: left itself is grown and returned, not a copy. A Nothing right leaves
         ' left unchanged.
-        Dim oldlen As Int64 = left.data.LongLength
         If left Is Nothing OrElse right Is Nothing Then
             Return left
         End If
+        Dim oldlen As Int64 = left.data.LongLength
         ReDim Preserve left.data(left.data.Length + right.Length - 1)
         Array.Copy(right, 0, left.data, oldlen, right.LongLength)
 

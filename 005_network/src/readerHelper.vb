@@ -26,6 +26,8 @@ Namespace readerHelper
             End If
 
             Dim readedchars As Int32 = 0
+            ' Text left in the buffer by an earlier call has not been searched for this delimiter.
+            Dim unsearched As Int32 = readeruntilLine.line.Length
             Dim buff(bufflen - 1) As Char
             Dim stoppos As Int32 = -1
             Dim i As Int64
@@ -54,13 +56,14 @@ Namespace readerHelper
                     ' Only the new characters plus untillen-1 before them are searched, so a
                     ' delimiter split across two reads is still found. E.g. buffer 10, 4 new,
                     ' delimiter 2: positions 5 to 8.
-                    For i = base.max(readeruntilLine.line.Length - readedchars - untillen + 1, 0) To base.max(readeruntilLine.line.Length - untillen, -1)
+                    For i = base.max(readeruntilLine.line.Length - readedchars - unsearched - untillen + 1, 0) To base.max(readeruntilLine.line.Length - untillen, -1)
                         If stringUtils.strcmp(readeruntilLine.line, i, untillen, until, 0, untillen, True) = 0 Then
                             stoppos = i
                             Exit For
                         End If
                     Next
                 End If
+                unsearched = 0
             Loop While retrytimes <> 0 AndAlso stoppos = -1
 
             rst = Nothing

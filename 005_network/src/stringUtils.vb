@@ -183,7 +183,7 @@ Public Module stringUtils
 	Sub cutstring(ByRef str As String, ByVal length As Long)
 		If str IsNot Nothing AndAlso str.Length > length Then
 			str = str.Substring(0, CInt(length))
-		Else
+		ElseIf str Is Nothing Then
 			str = ""
 		End If
 	End Sub
@@ -1026,7 +1026,7 @@ Public Module stringUtils
 	''' <returns></returns>
 	''' <remarks></remarks>
 	Public Function strrplc(ByRef s As String, ByVal from As String, ByVal [to] As String) As Boolean
-		If isemptystring(s) Then
+		If isemptystring(s) OrElse isemptystring(from) Then
 			Return False
 		End If
 
