@@ -33,7 +33,7 @@ Public Module httpUtils
             Or includeHttps And strsame(address, httpsAddressHeader, httpsAddressHeader.Length, True)
     End Function
 
-    Public Sub checkHttpAddress(ByVal address As String, Optional ByVal includeHttps As Boolean = True)
+    Public Sub checkHttpAddress(ByRef address As String, Optional ByVal includeHttps As Boolean = True)
         If Not availableHttpAddress(address, includeHttps) Then
             address = httpAddressHeader + address
         End If

@@ -149,7 +149,8 @@ Public MustInherit Class procContextBase
         'set cmd.
         cp_name = _envs.data("cmd_prefix")
         If Not isemptystring(cp_name) Then
-            _proc.StartInfo.FileName = cp_name & " " & cmd
+            _proc.StartInfo.FileName = cp_name
+            _proc.StartInfo.Arguments = cmd & " " & _proc.StartInfo.Arguments
         Else
             _proc.StartInfo.FileName = cmd
         End If

@@ -170,7 +170,7 @@ Public Class procEnvHandle
             End If
 
             _lastInput = strmid(_lastInput, index + 1, -1)
-            index = _lastInput.IndexOf(ControlChars.Lf)
+            index = If(_lastInput Is Nothing, -1, _lastInput.IndexOf(ControlChars.Lf))
         End While
 
         _mutex.ReleaseMutex()

@@ -103,6 +103,7 @@ Public Class threadpool
             threads.at(i).Abort()
             threads.at(i).Join()
         Next
+        threads.clear()
 
         _threadCount = 0
     End Sub

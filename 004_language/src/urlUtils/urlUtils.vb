@@ -84,7 +84,7 @@ Public Module urlUtils
                     protocol = Nothing
                 Else
                     i += 1
-                    While url.Chars(i) = "/"c
+                    While i < strlen(url) AndAlso url.Chars(i) = "/"c
                         i += 1
                     End While
                     url = strmid(url, i, -1)
@@ -291,7 +291,7 @@ Public Module urlUtils
                 ' together with it, by stepping i over the "..". This is a single pass, so only
                 ' adjacent pairs cancel: "a/b/../../c" becomes "a/../c".
                 For i = 0 To paths.size - 1
-                    If Not strsame(paths(i), thislevelPathMark, thislevelPathMarkLen, True) Then
+                    If Not paths(i) = thislevelPathMark Then
                         If i < paths.size - 1 _
                           AndAlso strsame(paths(i + 1), parentPathMark, parentPathMarkLen, True) Then
                             i += 1
