@@ -8,12 +8,23 @@ Imports System.Net.Sockets
 Public Module programs
     Public Const host As String = "127.0.0.1"
 
+    Private ReadOnly handedOut As New HashSet(Of Integer)()
+
+    ''' <summary>
+    ''' A port nothing listens on, never the same one twice in a run.
+    ''' </summary>
     Public Function freePort() As Integer
-        Dim l As New TcpListener(System.Net.IPAddress.Loopback, 0)
-        l.Start()
-        Dim p As Integer = CType(l.LocalEndpoint, System.Net.IPEndPoint).Port
-        l.Stop()
-        Return p
+        SyncLock handedOut
+            Do
+                Dim l As New TcpListener(System.Net.IPAddress.Loopback, 0)
+                l.Start()
+                Dim p As Integer = CType(l.LocalEndpoint, System.Net.IPEndPoint).Port
+                l.Stop()
+                If handedOut.Add(p) Then
+                    Return p
+                End If
+            Loop
+        End SyncLock
     End Function
 
     Public Function newFolder() As String
