@@ -94,28 +94,22 @@ Public Class broadcastTest
 End Class
 
 Public Class roomLifeTest
+    Implements IClassFixture(Of broadcastFixture)
+    Private ReadOnly f As broadcastFixture
+
+    Public Sub New(ByVal f As broadcastFixture)
+        Me.f = f
+    End Sub
+
     <Fact>
     Public Sub retireThroughTheRoomEmptiesBothNodes()
-        Dim nodePorts() As Integer = {freePort(), freePort()}
-        Dim port As Integer = freePort()
-        Dim programs As New List(Of Process)()
-        Try
-            For Each p As Integer In nodePorts
-                programs.Add(startNode(p))
-            Next
-            programs.Add(startRoom(roomIni(port, "broadcast", nodePorts), port))
-            For i As Integer = 0 To 3
-                Check.Equal(returnValue.success, client.write(host, port, "rt-" + CStr(i), text("x")))
-            Next
-            Check.Equal(returnValue.success, client.retire(host, port))
-            For Each p As Integer In nodePorts
-                Check.Equal(returnValue.success, client.empty(host, p))
-            Next
-        Finally
-            For Each p As Process In programs
-                terminate(p)
-            Next
-        End Try
+        For i As Integer = 0 To 3
+            Check.Equal(returnValue.success, client.write(host, f.port, "rt-" + CStr(i), text("x")))
+        Next
+        Check.Equal(returnValue.success, client.retire(host, f.port))
+        For Each p As Integer In f.nodePorts
+            Check.Equal(returnValue.success, client.empty(host, p))
+        Next
     End Sub
 End Class
 
