@@ -163,7 +163,7 @@ Public Class languageLibraryTest
         Dim c As New shContext()
         c.folder = newFolder()
         Dim script As String = IO.Path.Combine(c.folder, "s.sh")
-        IO.File.WriteAllText(script, "read line" + vbLf + "echo ""out:$GREETING:$line""" + vbLf + "echo oops 1>&2" + vbLf)
+        IO.File.WriteAllText(script, "read line" + vbLf + "echo ""out:$GREETING:$line""" + vbLf + "echo oops 1>&2" + vbLf + "sleep 1" + vbLf)
         Check.True(c.handleInput("s.sh"))
         Check.True(c.handleInput("typed"))
         Check.True(eventually(Function() c.finished))
