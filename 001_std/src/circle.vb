@@ -21,14 +21,6 @@ Public Class circle(Of T)
         Return _size = 0
     End Function
 
-    Public Function size() As Int64
-        Return _size
-    End Function
-
-    Public Function capacity() As Int64
-        Return _data.Length
-    End Function
-
     Private Sub grow(ByVal need As Int64)
         Dim n As Int64 = _data.Length
         While n < need
