@@ -255,7 +255,9 @@ Public Class languageLibraryTest
     Public Sub startmainWithAHandler()
         startmain(Sub(ex) Return)
         Check.NotEqual(Guid.Empty, consoleApplication2.errorhandleflushTimer3Index)
-        finishmain()
+        ' finishmain would also stop timer3, which the other tests in this process still use.
+        Check.True(timer3.removecall(consoleApplication2.errorhandleflushTimer3Index))
+        finishmainBase()
     End Sub
 
     Private Class textPane
