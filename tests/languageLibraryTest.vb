@@ -58,6 +58,14 @@ Public Class languageLibraryTest
         Check.True(urlUtils.urlUtils.urlnormalize(u))
         Check.Equal("http://host.org/.well-known/y", u.ToLower())
         Check.Equal("http://host.org/a/", urlUtils.urlUtils.parentpath("http://host.org/a/b"))
+        Check.Equal("https://h.org/", urlUtils.urlUtils.parentpath("https://h.org"))
+        Check.Equal("https://h.org/", urlUtils.urlUtils.rootpath("https://h.org/a/b"))
+        u = "http://h.org/a/..hidden/b"
+        Check.True(urlUtils.urlUtils.urlnormalize(u))
+        Check.Equal("http://h.org/a/..hidden/b", u)
+        Dim pieces As vector(Of String) = Nothing
+        strsepar("cmd ""a b"" c", " ", pieces, """")
+        Check.Equal("cmd|a b|c", pieces.ToString("|"))
     End Sub
 
     <Fact>
@@ -163,12 +171,12 @@ Public Class languageLibraryTest
         Dim c As New shContext()
         c.folder = newFolder()
         Dim script As String = IO.Path.Combine(c.folder, "s.sh")
-        IO.File.WriteAllText(script, "read line" + vbLf + "echo ""out:$GREETING:$line""" + vbLf + "echo oops 1>&2" + vbLf + "sleep 1" + vbLf)
+        IO.File.WriteAllText(script, "read line" + vbLf + "echo ""out:$GREETING:$line-0123456789""" + vbLf + "sleep 1" + vbLf +
+                             "echo ok" + vbLf + "echo oops 1>&2" + vbLf + "sleep 1" + vbLf)
         Check.True(c.handleInput("s.sh"))
         Check.True(c.handleInput("typed"))
         Check.True(eventually(Function() c.finished))
-        Check.Contains("out:hi:typed", c.out.ToString())
-        Check.Contains("stderr, oops", c.out.ToString())
+        Check.Equal("out:hi:typed-0123456789" + vbLf + "ok" + vbLf + "stderr, oops" + vbLf, c.out.ToString())
     End Sub
 
     Private Shared worked As Integer
@@ -289,6 +297,10 @@ Public Class languageLibraryTest
         Dim box As New ConsoleText()
         box.Dock = DockStyle.Fill
         f.Controls.Add(box)
+        box.Text = "abcde" + vbCr + "XY"
+        Check.Equal("XYcde", box.Text)
+        box.Text = "first" + vbCrLf + "abcdefghij" + vbCr + "XY"
+        Check.Equal("first" + vbCrLf + "XYcdefghij", box.Text)
         f.Show()
         Dim pane As New textPane(box)
         Check.True(pane.start())

@@ -131,6 +131,26 @@ Public Class stornodeLifeTest
     End Sub
 
     <Fact>
+    Public Sub aSliceEmptiedBeforeCloseIsOpenedAgain()
+        Dim port As Integer = freePort()
+        Dim node As Process = startNode(port)
+        Try
+            ' One slice a key: the second write to a node of one slice adds a slice.
+            Check.Equal(returnValue.success, client.write(host, port, "fruit", text("apple")))
+            Check.Equal(returnValue.success, client.write(host, port, "color", text("red")))
+            Check.Equal(returnValue.success, client.delete(host, port, "color"))
+            Check.Equal(returnValue.success, client.close(host, port))
+            Check.Equal(returnValue.success, client.open(host, port))
+            Dim b As bytes = Nothing
+            Check.Equal(returnValue.success, client.read(host, port, "fruit", b))
+            Check.Equal("apple", text(b))
+            Check.Equal(returnValue.success, client.write(host, port, "color", text("green")))
+        Finally
+            Check.Equal(0, terminate(node))
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub retireEmptiesTheNode()
         Dim port As Integer = freePort()
         Dim node As Process = startNode(port)

@@ -118,6 +118,7 @@ Public Class fixpointTest
     Public Sub keysOnTheNodesAreFoundAndEveryCommandRoutesByTheMap()
         Dim nodePorts() As Integer = {freePort(), freePort()}
         Dim port As Integer = freePort()
+        Dim folder As String = newFolder()
         Dim programs As New List(Of Process)()
         Try
             For Each p As Integer In nodePorts
@@ -125,7 +126,7 @@ Public Class fixpointTest
             Next
             Check.Equal(returnValue.success, client.write(host, nodePorts(0), "fp-before0", text("zero")))
             Check.Equal(returnValue.success, client.write(host, nodePorts(1), "fp-before1", text("one")))
-            programs.Add(startRoom(roomIni(port, "fixpoint", nodePorts), port))
+            programs.Add(startRoom(roomIni(port, "fixpoint", nodePorts), port, folder))
             Dim b As bytes = Nothing
             Check.Equal(returnValue.success, client.read(host, port, "fp-before1", b))
             Check.Equal("one", text(b))
@@ -149,6 +150,10 @@ Public Class fixpointTest
             Check.Equal(returnValue.success, client.delete(host, port, "fp-new"))
             Check.Equal(returnValue.fail, client.seek(host, port, "fp-new"))
             Check.Equal(returnValue.fail, client.read(host, port, "fp-new", b))
+            Check.Equal(returnValue.success, client.close(host, port))
+            Check.Equal(returnValue.success, client.open(host, port))
+            Check.Equal(0, terminate(programs(2)))
+            Check.Contains("storserver.server will be stop", logText(folder))
         Finally
             For Each p As Process In programs
                 terminate(p)
@@ -190,7 +195,7 @@ Public Class roomNodesTest
         Dim port As Integer = freePort()
         Dim folder As String = newFolder()
         Dim ini As String = "[storoom]" + vbLf + "port=" + CStr(port) + vbLf + "machinelist=a,a" + vbLf +
-            "machineaddress_a=" + host + vbLf + "machineport_a=" + CStr(nodePort) + vbLf
+            "machineaddress_a=" + host + " ; the node" + vbLf + "machineport_a=" + CStr(nodePort) + vbLf
         Dim node As Process = startNode(nodePort)
         Dim room As Process = startRoom(ini, port, folder)
         Try
@@ -198,6 +203,10 @@ Public Class roomNodesTest
             Check.Equal(returnValue.success, client.status(host, port, all, unhealthy))
             Check.Equal(1UL, all)
             Check.Contains("found a duplicate machine in machinelist", logText(folder))
+            Check.Equal(returnValue.success, client.write(host, port, "dup-k", text("v")))
+            Dim b As bytes = Nothing
+            Check.Equal(returnValue.success, client.read(host, port, "dup-k", b))
+            Check.Equal("v", text(b))
         Finally
             terminate(room)
             terminate(node)

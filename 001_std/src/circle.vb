@@ -66,9 +66,9 @@ Public Class circle(Of T)
     End Function
 
     ''' <summary>
-    ''' Takes len items from the front (len -1: all of them) into d from start, making d longer
-    ''' when it is too short. With fewer items held, all True takes none and returns False, False
-    ''' takes what there is.
+    ''' Takes len items from the front (len -1: all of them) into d from start, leaving d exactly
+    ''' start + len long, as its callers make a String of all of it. With fewer items held, all
+    ''' True takes none and returns False, False takes what there is.
     ''' </summary>
     Public Function pop_front(ByRef d() As T, ByVal start As Int64, ByVal len As Int64, ByVal all As Boolean) As Boolean
         If len < 0 OrElse len > _size Then
@@ -80,7 +80,7 @@ Public Class circle(Of T)
         If start < 0 Then
             Return False
         End If
-        If d Is Nothing OrElse d.Length < start + len Then
+        If d Is Nothing OrElse d.Length <> start + len Then
             ReDim Preserve d(start + len - 1)
         End If
         For i As Int64 = 0 To len - 1

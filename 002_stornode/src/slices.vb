@@ -144,10 +144,17 @@ Public Class slices : Inherits storoomc.storoomDistrOper
 
       ' One slice per listed file at the same index; a null slot is filled or appended, an
       ' existing slice is reused.
-      ' An existing slice keeps its own file, whatever order the folder lists them in.
-      For i As Integer = 0 To Math.Min(CInt(slices.size), flist.Length) - 1
+      ' An existing slice keeps its own file, whatever order the folder lists them in; a file
+      ' dropped on close, when its slice was empty, is listed again and made anew on open.
+      For i As Integer = 0 To CInt(slices.size) - 1
         If slices.at(i) IsNot Nothing Then
-          Dim j As Integer = Array.IndexOf(flist, IO.Path.Combine(root, IO.Path.GetFileName(CType(slices.at(i), slice).filename)))
+          Dim f As String = IO.Path.Combine(root, IO.Path.GetFileName(CType(slices.at(i), slice).filename))
+          Dim j As Integer = Array.IndexOf(flist, f)
+          If j = -1 Then
+            ReDim Preserve flist(flist.Length)
+            j = flist.Length - 1
+            flist(j) = f
+          End If
           If j > i Then
             Dim t As String = flist(i) : flist(i) = flist(j) : flist(j) = t
           End If

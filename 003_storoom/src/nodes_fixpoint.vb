@@ -134,8 +134,10 @@ Public Partial Class nodes_fixpoint
         MyBase.start()
     End Sub
     Public Overrides function close() As Boolean
-        slicesCleanerThread.Abort()
-        slicesCleanerThread = Nothing
+        If slicesCleanerThread IsNot Nothing Then
+            slicesCleanerThread.Abort()
+            slicesCleanerThread = Nothing
+        End If
         Return True
     End Function
     ''' <summary>

@@ -108,11 +108,13 @@ Public Module common
             End If
           Else
             ' A separator directly after a quote character does not split, because the closing
-            ' quote already ended that piece.
+            ' quote already ended that piece; it is only stepped over.
             If Not (bsurrounded OrElse (seperators.IndexOf(str(i)) = -1) OrElse (i <> 0 AndAlso Not (surroundStr.IndexOf(str(i - 1)) = -1))) Then
               If ignoreEmptyEntity AndAlso ((ignoreSurroundChar AndAlso strbegin < i) OrElse (Not ignoreSurroundChar AndAlso strbegin < i - 1)) OrElse (Not ignoreEmptyEntity) Then
                 result.push_back(strmid(str, strbegin, i - strbegin))
               End If
+              strbegin = i + 1
+            ElseIf Not (bsurrounded OrElse (seperators.IndexOf(str(i)) = -1)) Then
               strbegin = i + 1
             End If
           End If
@@ -124,7 +126,7 @@ Public Module common
         End If
       End If
 
-      ' Pieces were pushed left to right, and reverse() inverts that order before returning.
+      ' Pieces were pushed left to right; reverse() only trims the storage, keeping that order.
       result.reverse()
     End If
   End Sub

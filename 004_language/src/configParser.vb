@@ -241,12 +241,12 @@ Public Class configParser
         While Not reader.EndOfStream
             'load line, verify, ignore, kickbifora('\s*), kickafter(\s*)
             line = reader.ReadLine
-            kickLeftRightBlank(line)
             valuePos = line.IndexOf(remark)
             If valuePos <> -1 Then
                 ' Everything from the first ";" is a remark, so values cannot contain ";".
                 line = strleft(line, valuePos)
             End If
+            kickLeftRightBlank(line)
             If Not isemptystring(line) Then
                 If strsame(line, sectionLeft, strlen(sectionLeft), False) AndAlso _
                     strsame(line, strlen(line) - strlen(sectionRight), sectionRight, 0, strlen(sectionRight), False) Then

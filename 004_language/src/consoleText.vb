@@ -69,7 +69,6 @@ Public Class ConsoleText
                         End If
                         Value = Value.Remove(start, currentlen + 1)
                         lastidx -= currentlen + 1
-                        start -= currentlen + 1
                         If Not isemptystring(otherstr) Then
                             Value = Value.Insert(lastidx, otherstr)
                         End If

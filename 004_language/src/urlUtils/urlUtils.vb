@@ -226,7 +226,7 @@ Public Module urlUtils
 
         Dim i As Integer
         i = url.LastIndexOf("/"c)
-        If i = -1 OrElse i < httpAddressHeaderLen AndAlso i < httpsAddressHeaderLen Then
+        If i = -1 OrElse i < httpAddressHeaderLen OrElse i < httpsAddressHeaderLen Then
             Return url & "/"
         Else
             Return strleft(url, i + 1)
@@ -291,9 +291,9 @@ Public Module urlUtils
                 ' together with it, by stepping i over the "..". This is a single pass, so only
                 ' adjacent pairs cancel: "a/b/../../c" becomes "a/../c".
                 For i = 0 To paths.size - 1
-                    If Not paths(i) = thislevelPathMark Then
+                    If Not strsame(paths(i), thislevelPathMark, True) Then
                         If i < paths.size - 1 _
-                          AndAlso strsame(paths(i + 1), parentPathMark, parentPathMarkLen, True) Then
+                          AndAlso strsame(paths(i + 1), parentPathMark, True) Then
                             i += 1
                         Else
                             url += "/"
