@@ -21,7 +21,11 @@ Public Class winapi
                                 While True
                                     Dim i As Integer = UnixSignal.WaitAny(signals)
                                     signals(i).Reset()
-                                    handler(If(i = 0, CTRL_C_EVENT, CTRL_CLOSE_EVENT))
+                                    If i = 0 Then
+                                        handler(CTRL_C_EVENT)
+                                    Else
+                                        handler(CTRL_CLOSE_EVENT)
+                                    End If
                                 End While
                             End Sub)
         t.IsBackground = True

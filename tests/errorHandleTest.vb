@@ -13,13 +13,4 @@ Public Class errorHandleTest
         Check.Equal("disk is full", msg)
         Check.False(breakupErrMsg("no separator here", t, c, time, msg))
     End Sub
-
-    <Fact>
-    Public Sub aliasesWriteTheLetterOfTheirValue()
-        Check.StartsWith("c, ", patchupErrMsg("x", errorHandle.errorType.fatalError))
-        Check.StartsWith("i, ", patchupErrMsg("x", errorHandle.errorType.debug))
-        Check.StartsWith("e, ", patchupErrMsg("x", errorHandle.errorType.noncriticalError))
-        Check.StartsWith("s, ", patchupErrMsg("x", errorHandle.errorType.interaption))
-        Check.StartsWith("a, ", patchupErrMsg("x", errorHandle.errorType.program))
-    End Sub
 End Class

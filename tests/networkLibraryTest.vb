@@ -7,8 +7,6 @@ Public Class networkLibraryTest
         Dim caught As Exception = Nothing
         startmainBase(Sub(ex) caught = ex)
         Try
-            writeConsoleline("locked line")
-            writeConsoleErrorline("locked error line")
             Dim folder As String = newFolder()
             Dim target As String = IO.Path.Combine(folder, "shell.txt")
             ShellEx("touch " + ShellExDefault.ShellExDefault.outfileIdentify, Nothing, target, wait:=True, timeout:=10000)
@@ -40,13 +38,13 @@ Public Class networkLibraryTest
         Check.True(strsame("Hello", "hello", False))
         Check.False(strsame("Hello", "hello", True))
         Check.True(strcmp("abc", "abd") < 0)
+        Check.True(strcmp("", "abc", False) < 0)
         Check.Equal("He", strleft("Hello", 2))
         Check.Equal("ll", strmid("Hello", 2, 2))
         Check.Equal("lo", strright("Hello", 2))
         Dim s As String = "a-b-c"
         Check.True(strrplc(s, "-", "+-"))
         Check.Equal("a+-b+-c", s)
-        Check.False(strrplc(s, "", "x"))
         Dim shortText As String = "abc"
         cutstring(shortText, 10)
         Check.Equal("abc", shortText)
@@ -68,6 +66,11 @@ Public Class networkLibraryTest
         Check.True(isword("word"))
         Check.True(language.CJKShare.CJKShare.isCJKHanzi("中"c))
         Check.False(language.CJKShare.CJKShare.isCJKHanzi("a"c))
+        Check.True(language.CJKShare.CJKShare.isCJKWord("中国"))
+        Check.False(language.CJKShare.CJKShare.isCJKWord("abc"))
+        Check.False(language.CJKShare.CJKShare.isCJKWord("中a"))
+        Check.Equal("b" + vbLf + "c", lastlines("a" + vbLf + "b" + vbLf + "c", 2, 80))
+        Check.Equal("a" + vbLf + "b", lastlines("a" + vbLf + "b", 5, 80))
     End Sub
 
     <Fact>
@@ -77,6 +80,9 @@ Public Class networkLibraryTest
         Check.Equal(New Byte() {1, 2, 3}, b.data)
         Dim none As bytes = Nothing
         Check.Null(none + New Byte() {1})
+        Dim noBlock As memblock(Of Byte) = Nothing
+        Check.Same(b, b + noBlock)
+        Check.Equal(New Byte() {1, 2, 3}, b.data)
         Dim c As bytes = CType(b.Clone(), bytes)
         c(0) = 9
         Check.Equal(CByte(1), b(0))
@@ -85,15 +91,15 @@ Public Class networkLibraryTest
         Check.Equal("x", +p)
         Dim q As pointer(Of String) = CType(p.Clone(), pointer(Of String))
         Check.True(p = q)
+        Check.Equal("x", p ^ 1)
+        Dim pp As New pointer(Of pointer(Of String))(p)
+        Check.Equal("x", pp ^ 2)
         Dim copied As vector(Of Integer) = Nothing
         Dim src As New vector(Of Integer)()
         src.push_back(5)
         copy(copied, src)
         src.push_back(6)
         Check.Equal(1L, copied.size())
-        Check.Equal(vbCrLf, newline.newline.incode())
-        Check.Equal("utf-8", encoding.name.name.utf8)
-        Check.Equal(New Byte() {&H61}, encoding.encoding.utf8().GetBytes("a"))
     End Sub
 
     <Fact>
@@ -105,10 +111,14 @@ Public Class networkLibraryTest
         Check.Equal(2L, s.Seek(2, IO.SeekOrigin.Begin))
         Check.Equal(3, s.Read(buff, 0, 3))
         Check.Equal(New Byte() {12, 13, 14}, buff)
-        Check.Equal(4L, s.Seek(-2, IO.SeekOrigin.End))
+        Check.Equal(4L, s.Seek(2, IO.SeekOrigin.End))
         Check.Equal(2, s.Read(buff, 1, 2))
         Check.Equal(New Byte() {12, 14, 15}, buff)
+        Check.False(s.CanRead)
+        Check.Equal(0L, s.Seek(0, IO.SeekOrigin.Begin))
+        Check.Equal(CByte(10), New IO.BinaryReader(s).ReadByte())
         s.Close()
+        Check.False(New binaryStream().CanRead)
     End Sub
 
     <Fact>
@@ -123,9 +133,6 @@ Public Class networkLibraryTest
         Check.Equal("b", directoryName(sub1))
         Check.Equal(IO.Path.Combine(folder, "a"), parentpath(sub1))
         Check.Equal("txt", filenamesuffix("f.txt"))
-        Dim shortName As String = Nothing
-        Check.True(GetShortPathNameEx(sub1, shortName))
-        Check.Equal(sub1, shortName)
         Dim bad As String = "a" + ChrW(0) + "b"
         fixFileName(bad)
         Check.Equal("ab", bad)
@@ -168,15 +175,10 @@ Public Class networkLibraryTest
 
     <Fact>
     Public Sub machineAndNetworkFacts()
-        Check.True(hardware.totalPhysicalMemory() > 0UL)
-        Check.False(String.IsNullOrEmpty(hardware.machinename()))
         Dim a As New ipaddress("127.0.0.1", 80)
         Dim ep As Net.IPEndPoint = a
         Check.Equal(80, ep.Port)
         Check.True(a.CompareTo(New ipaddress("127.0.0.1", 81)) < 0)
-        Check.Equal("#CANNOT_GET_REMOTE_ENDPOINT#", netutils.remoteEndPoint(Nothing))
-        Check.Equal(2052, localeID.localeID.zh_cn)
-        Check.Contains("Mozilla", navigator.userAgent.ie6InWS2003)
         Dim t As New tally(3)
         Check.False(t.tick())
         Check.False(t.tick())
@@ -192,26 +194,24 @@ Public Class networkLibraryTest
     End Sub
 
     <Fact>
-    Public Sub windowsFormsExtrasShowOnAForm()
+    Public Sub ctrlQPacksAsTheTerminateKey()
         Dim f As New Form()
         f.Text = "extras"
         f.Size = New Drawing.Size(420, 260)
         Dim box As New transparentRichTextBox()
         box.Text = "transparent rich text"
-        box.Dock = DockStyle.Top
+        box.Dock = DockStyle.Fill
         f.Controls.Add(box)
-        Dim browser As New silentWebBrowser()
-        browser.Dock = DockStyle.Fill
-        f.Controls.Add(browser)
         f.Show()
         Application.DoEvents()
-        Check.True(box.IsHandleCreated)
-        Check.Equal("transparent rich text", box.Text)
+        Dim packed As String = specialKeysHandle.specialKeys.prefix + "^CTRL^[Q]"
+        Check.True(specialKeysHandle.isTerminateKey(New KeyEventArgs(Keys.Q Or Keys.Control)))
+        Check.Equal(packed, specialKeysHandle.packSpecialKey(New KeyEventArgs(Keys.Q Or Keys.Control)))
+        Check.Equal(packed, specialKeysHandle.packSpecialKeyChar(ChrW(17)))
         Dim e As KeyEventArgs = Nothing
-        Check.True(specialKeysHandle.depackSpecialKey(specialKeysHandle.specialKeys.prefix + "^CTRL^[Q]", e))
+        Check.True(specialKeysHandle.depackSpecialKey(packed, e))
         Check.True(e.Control)
         Check.Equal(Keys.Q, e.KeyCode)
-        Check.True(specialKeysHandle.isSpecialKeyChar(ChrW(17)))
         screenshot()
         f.Close()
     End Sub

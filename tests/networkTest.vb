@@ -99,7 +99,10 @@ Public Class networkTest
                                                  Dim b(99) As Byte
                                                  Return System.Text.Encoding.ASCII.GetString(b, 0, s.Read(b, 0, b.Length))
                                              End Function)
-        Return If(t.Wait(ms), t.Result, Nothing)
+        If t.Wait(ms) Then
+            Return t.Result
+        End If
+        Return Nothing
     End Function
 
     <Fact>
@@ -121,7 +124,7 @@ Public Class networkTest
         z.Write(System.Text.Encoding.ASCII.GetBytes("zzz"), 0, 3)
         Check.Equal("zzz", readWithin(y, 5000))
         y.Write(System.Text.Encoding.ASCII.GetBytes("back"), 0, 4)
-        Check.Equal("back", readWithin(x, 5000))
+        Check.Equal("back", readWithin(z, 5000))
     End Sub
 
     <Fact>

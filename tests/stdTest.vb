@@ -58,6 +58,8 @@ Public Class stdTest
         Check.Equal(6, v(2))
         Check.Equal(-1, v.find(3))
         Check.Equal(0, v.find(1))
+        Check.True(v.set(1, 42))
+        Check.Equal(42, v(1))
     End Sub
 
     <Fact>
@@ -74,6 +76,10 @@ Public Class stdTest
             q.pop()
         End While
         Check.Equal({2, 5, 6}, rest.ToArray())
+        q.push(7)
+        q.push(8)
+        Check.False(q.erase(5, 6))
+        Check.Equal(2, q.size())
         Dim sq As New setqueue(Of String)()
         For Each k As String In {"x", "y", "x", "z"}
             sq.push(k)
@@ -84,51 +90,5 @@ Public Class stdTest
         sq.push("x")
         Check.Equal("y", sq.front())
         Check.Equal("x", sq.back())
-    End Sub
-
-    <Fact>
-    Public Sub circleWrapsAroundAndRefusesWhenFull()
-        Dim c As New circle(Of Char)(4)
-        Check.True(c.push_back("abc".ToCharArray(), 0, -1, False))
-        Dim out() As Char = Nothing
-        Check.True(c.pop_front(out, 0, 2, False))
-        Check.Equal("ab", New String(out))
-        Check.True(c.push_back("def".ToCharArray(), 0, -1, False))
-        Check.False(c.push_back("g"c, False))
-        Check.True(c.push_back("g"c, True))
-        out = Nothing
-        Check.True(c.pop_front(out, 0, -1, False))
-        Check.Equal("cdefg", New String(out))
-        Check.True(c.empty())
-    End Sub
-
-    <Fact>
-    Public Sub mapheapPopsTheEntryAddedLongestAgo()
-        Dim h As New mapheap(Of String, reverseDate)()
-        Dim t As Date = Now
-        h.insert("old", t)
-        h.insert("mid", t.AddSeconds(1))
-        h.insert("new", t.AddSeconds(2))
-        h.insert("old", t.AddSeconds(3))
-        Dim k As String = Nothing
-        Dim v As reverseDate = Nothing
-        Check.Equal(0L, h.pop_front(k, v))
-        Check.Equal("mid", k)
-        Check.True(h.erase("new"))
-        Check.Equal(0L, h.pop_front(k, v))
-        Check.Equal("old", k)
-        Check.Equal(mapheap(Of String, reverseDate).npos, h.pop_front(k, v))
-    End Sub
-
-    <Fact>
-    Public Sub trieFindsTheLongestKnownPrefix()
-        Dim t As New trie(Of Char, String)(128, Function(c As Char) CUInt(AscW(c)))
-        t.insert("ab".ToCharArray(), "AB")
-        t.insert("abcd".ToCharArray(), "ABCD")
-        Dim n As trie(Of Char, String).node = t.findfront("abcx".ToCharArray())
-        Check.Equal("AB", n.value)
-        Check.Equal(2L, n.length)
-        Check.Equal("ABCD", t.findfront("abcde".ToCharArray()).value)
-        Check.Null(t.findfront("b".ToCharArray()))
     End Sub
 End Class

@@ -9,7 +9,7 @@ Public Class mapheap(Of keyType As IComparable, valueType As IComparable)
         Public value As valueType
         Public order As Int64
     End Class
-    Private heap As List(Of item)
+    Private heap As vector(Of item)
     Private index As map(Of keyType, item)
     Private inserted As Int64
 
@@ -18,17 +18,17 @@ Public Class mapheap(Of keyType As IComparable, valueType As IComparable)
     End Sub
 
     Public Sub clear()
-        heap = New List(Of item)()
+        heap = New vector(Of item)()
         index = New map(Of keyType, item)()
         inserted = 0
     End Sub
 
     Public Function size() As Int64
-        Return heap.Count
+        Return heap.size()
     End Function
 
     Public Function empty() As Boolean
-        Return heap.Count = 0
+        Return heap.empty()
     End Function
 
     Private Function before(ByVal a As Integer, ByVal b As Integer) As Boolean
@@ -53,7 +53,7 @@ Public Class mapheap(Of keyType As IComparable, valueType As IComparable)
         Do
             Dim m As Integer = i
             For Each c As Integer In {2 * i + 1, 2 * i + 2}
-                If c < heap.Count AndAlso before(c, m) Then
+                If c < heap.size() AndAlso before(c, m) Then
                     m = c
                 End If
             Next
@@ -73,8 +73,8 @@ Public Class mapheap(Of keyType As IComparable, valueType As IComparable)
         Dim it As New item() With {.key = key, .value = value, .order = inserted}
         inserted += 1
         index.insert(key, it)
-        heap.Add(it)
-        up(heap.Count - 1)
+        heap.push_back(it)
+        up(heap.size() - 1)
     End Sub
 
     ''' <summary>
@@ -104,11 +104,11 @@ Public Class mapheap(Of keyType As IComparable, valueType As IComparable)
         If it = index.end() Then
             Return False
         End If
-        Dim i As Integer = heap.IndexOf((+it).second)
+        Dim i As Integer = heap.find((+it).second)
         index.erase(key)
-        swap(i, heap.Count - 1)
-        heap.RemoveAt(heap.Count - 1)
-        If i < heap.Count Then
+        swap(i, heap.size() - 1)
+        heap.pop_back()
+        If i < heap.size() Then
             up(i)
             down(i)
         End If

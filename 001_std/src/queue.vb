@@ -51,9 +51,8 @@ Public Class queue(Of valueT)
     ''' <param name="end">end)
     ''' </param>
     Function [erase](ByVal start As Int32, ByVal [end] As Int32) As Boolean
-        ' Each erase moves the next item down to start. Stops at the first erase that returns
-        ' Nothing.
-        While start < [end] AndAlso Not data.erase(start) Is Nothing
+        ' Each erase moves the next item down to start. Stops at the first erase that fails.
+        While start < [end] AndAlso data.erase(start)
             [end] -= 1
         End While
         ' True when every index in [start, end) was handled; start = end erases nothing and

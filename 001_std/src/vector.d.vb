@@ -230,6 +230,7 @@ Public Class vector(Of valueType)
 	Protected Function setNoCopy(ByVal index As Long, ByRef value As valueType) As Boolean
 		If availableIndex(index) Then
 			_data(index) = value
+			Return True
 		End If
 	End Function
 	Public Function [set](ByVal index As Long, ByVal value As valueType) As Boolean

@@ -1,5 +1,6 @@
 Imports driveScan
 Imports storoom
+Imports slice = storoom.storageInterface
 
 ''' <summary>
 ''' Keeps one slice per file in the datapath folder, opens them all at start and adds new slices

@@ -136,7 +136,7 @@ Public MustInherit Class distributeOperation
         Return distrOperation(Of infoType, argType, returnType)(infos, rtn, holdtime)
     End Function
     Protected Overridable Function distrOperation(Of infoType As distrInfo(Of argType, returnType), argType, returnType)(ByVal arg As argType, ByRef rtn As returnType, Optional ByVal holdtime As Long = defaultHoldTime) As Boolean
-        Return distrOperation(Of infoType, argType, returnType)(arg, rtn, AddressOf Me.createInfo(Of infoType, argType, returnType), infocount(), holdtime)
+        Return distrOperation(Of infoType, argType, returnType)(arg, rtn, AddressOf Me.createInfo(Of infoType, argType, returnType), holdtime)
     End Function
     Protected Overridable Function distrOperation(Of infoType As distrInfo(Of argType, returnType), argType, returnType)(ByVal arg As argType, ByRef rtn As returnType, ByVal createInfo As createInfoDelegate(Of infoType, argType, returnType), Optional ByVal holdtime As Long = defaultHoldTime) As Boolean
         Return distrOperation(Of infoType, argType, returnType)(arg, rtn, createInfo, infocount(), holdtime)

@@ -170,7 +170,11 @@ Public Class procEnvHandle
             End If
 
             _lastInput = strmid(_lastInput, index + 1, -1)
-            index = If(_lastInput Is Nothing, -1, _lastInput.IndexOf(ControlChars.Lf))
+            If _lastInput Is Nothing Then
+                index = -1
+            Else
+                index = _lastInput.IndexOf(ControlChars.Lf)
+            End If
         End While
 
         _mutex.ReleaseMutex()

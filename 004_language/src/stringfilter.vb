@@ -8,7 +8,11 @@ Namespace stringfilter
     Public Module stringfilter
         Private Function fitpattern(ByVal pattern As String, ByVal name As String, ByVal careCase As Boolean) As Boolean
             Dim r As String = "^" + Regex.Escape(pattern).Replace("\*", ".*").Replace("\?", ".") + "$"
-            Return Regex.IsMatch(name, r, If(careCase, RegexOptions.None, RegexOptions.IgnoreCase) Or RegexOptions.Singleline)
+            If careCase Then
+                Return Regex.IsMatch(name, r, RegexOptions.Singleline)
+            Else
+                Return Regex.IsMatch(name, r, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            End If
         End Function
 
         ''' <summary>
@@ -38,7 +42,11 @@ Namespace stringfilter
                     Return 1
                 End If
             Next
-            Return If(filter.StartsWith("-"), -1, 0)
+            If filter.StartsWith("-") Then
+                Return -1
+            Else
+                Return 0
+            End If
         End Function
 
         ''' <summary>

@@ -19,8 +19,8 @@ Public Class binaryStream
     'properties
     Public Overrides ReadOnly Property CanRead() As Boolean
         Get
-            ' Reading is refused both when the stream is closed and when the file is at EOF.
-            Return (Not (EOF(filepoint) Or filepoint = closed))
+            ' Reading is refused both when the stream is closed and when its position is at the end.
+            Return filepoint <> closed AndAlso offset < LOF(filepoint)
         End Get
     End Property
     Public Overrides ReadOnly Property CanSeek() As Boolean
@@ -83,8 +83,8 @@ Public Class binaryStream
             Case System.IO.SeekOrigin.Current
                 Me.offset += offset
             Case System.IO.SeekOrigin.End
-                ' A negative offset counts back from the end: LOF 100 with offset -10 gives 90.
-                Me.offset = LOF(filepoint) + offset
+                ' A positive offset counts back from the end: LOF 100 with offset 10 gives 90.
+                Me.offset = LOF(filepoint) - offset
         End Select
         Return Me.offset
     End Function

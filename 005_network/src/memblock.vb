@@ -99,6 +99,9 @@ Public Class memblock(Of valueT As iComparable)
     End Sub
 
     Public Shared Operator +(ByVal left As memblock(Of valueT), ByVal right As memblock(Of valueT)) As memblock(Of valueT)
+        If right Is Nothing Then
+            Return left
+        End If
         Return left + right.data
     End Operator
 

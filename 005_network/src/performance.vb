@@ -12,8 +12,10 @@ Public Module performance
         Dim ms As Double = (n - last).TotalMilliseconds
         last = n
         If output Then
-            raiseError(If(obj Is Nothing, "", Convert.ToString(obj) + " ") + msg + ", " + Convert.ToString(ms) + "ms",
-                       errorHandle.errorType.debug, additionaljump:=additionaljump + 1)
+            If obj IsNot Nothing Then
+                msg = Convert.ToString(obj) + " " + msg
+            End If
+            raiseError(msg + ", " + Convert.ToString(ms) + "ms", errorHandle.errorType.debug, additionaljump:=additionaljump + 1)
         End If
         Return ms
     End Function

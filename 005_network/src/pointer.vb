@@ -42,7 +42,7 @@ Public Class pointer(Of T)
     End Operator
 
     ''' <summary>
-    ''' Follows .p late-bound, jumps times, starting from the pointer itself, so p ^ 2 yields p.p.p
+    ''' Follows instance() late-bound, jumps times, starting from the pointer itself, so p ^ 2 yields p.p.p
     ''' and p ^ 0 yields p. A fractional count rounds up, e.g. 1.5 makes two jumps. An error stops
     ''' early and returns the last object reached.
     ''' </summary>
@@ -50,7 +50,7 @@ Public Class pointer(Of T)
         On Error GoTo ext
         Dim instance As Object = p
         While jumps > 0D
-            instance = instance.p
+            instance = instance.instance()
             jumps -= 1D
         End While
 ext:

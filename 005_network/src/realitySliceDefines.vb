@@ -44,7 +44,7 @@ Public Class specialKeysHandle
     End Class
 
     Public Shared Function isTerminateKey(ByVal e As KeyEventArgs) As Boolean
-        Return (e.Control AndAlso e.KeyValue = Keys.Q)
+        Return (e.Control AndAlso e.KeyCode = Keys.Q)
     End Function
 
     Public Shared Function isSpecialKey(ByVal e As KeyEventArgs) As Boolean
@@ -62,9 +62,9 @@ Public Class specialKeysHandle
         If isalt Then res &= specialKeys.alt
         If isshift Then res &= specialKeys.shift
 
-        ' KeyValue is the key code, not the typed character, so Ctrl+Q packs as prefix &
+        ' KeyCode is the key alone, not the typed character, so Ctrl+Q packs as prefix &
         ' "^CTRL^[Q]".
-        res &= "[" & CStr(Convert.ToChar(e.KeyValue)) & "]"
+        res &= "[" & CStr(Convert.ToChar(CInt(e.KeyCode))) & "]"
 
         Return res
     End Function

@@ -719,7 +719,7 @@ Public Module stringUtils
 		If careCase Then
 			cmp = String.Compare(strmid(input1, start1, len1), strmid(input2, start2, len2))
 		Else
-			cmp = String.Compare(strmid(input1, start1, len1).ToLower(), strmid(input2, start2, len2).ToLower())
+			cmp = String.Compare(strmid(input1, start1, len1), strmid(input2, start2, len2), True)
 		End If
 
 		Return cmp
@@ -1026,7 +1026,7 @@ Public Module stringUtils
 	''' <returns></returns>
 	''' <remarks></remarks>
 	Public Function strrplc(ByRef s As String, ByVal from As String, ByVal [to] As String) As Boolean
-		If isemptystring(s) OrElse isemptystring(from) Then
+		If isemptystring(s) Then
 			Return False
 		End If
 
@@ -1303,7 +1303,7 @@ Public Module stringUtils
 			len = nl
 		Loop
 
-		Return strmid(s, len)
+		Return strmid(s, len + 1)
 	End Function
 
 #End Region

@@ -50,8 +50,7 @@ public class udpstream
 	end property
 	public overrides  function read(byval buffer() as byte, byval offset as integer, byval count as integer) as integer
 		dim data() as byte = nothing
-		dim sender as iPEndPoint = nothing
-		data = client.receive(sender)
+		data = client.receive(remoteEP)
 		dim readSize as integer = base.min(base.min(count, buffer.length - offset), data.length)
 		base.memcpy(buffer, offset, data, 0, readSize)
 		return readSize
@@ -62,7 +61,9 @@ public class udpstream
 	public overrides  sub setLength(byval value as long)
 	end sub
 	public overrides  sub write(byval buffer() as byte, byval offset as integer, byval count as integer)
-		client.send(buffer.Skip(offset).Take(count).ToArray(), count, remoteEP)
+		dim data(count - 1) as byte
+		base.memcpy(data, 0, buffer, offset, count)
+		client.send(data, count, remoteEP)
 	end sub
 	
 end class

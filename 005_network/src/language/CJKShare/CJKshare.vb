@@ -16,6 +16,14 @@ Public Module CJKShare
     End Function
 
     Public Function isCJKWord(ByVal s As String) As Boolean
+        If stringUtils.isemptystring(s) Then
+            Return False
+        End If
+        For Each c As Char In s
+            If Not isCJKHanzi(c) Then
+                Return False
+            End If
+        Next
         Return True
     End Function
 
