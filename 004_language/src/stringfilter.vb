@@ -8,11 +8,11 @@ Namespace stringfilter
     Public Module stringfilter
         Private Function fitpattern(ByVal pattern As String, ByVal name As String, ByVal careCase As Boolean) As Boolean
             Dim r As String = "^" + Regex.Escape(pattern).Replace("\*", ".*").Replace("\?", ".") + "$"
-            If careCase Then
-                Return Regex.IsMatch(name, r, RegexOptions.Singleline)
-            Else
-                Return Regex.IsMatch(name, r, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            Dim options As RegexOptions = RegexOptions.Singleline
+            If Not careCase Then
+                options = options Or RegexOptions.IgnoreCase
             End If
+            Return Regex.IsMatch(name, r, options)
         End Function
 
         ''' <summary>

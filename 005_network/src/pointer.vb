@@ -42,9 +42,9 @@ Public Class pointer(Of T)
     End Operator
 
     ''' <summary>
-    ''' Follows instance() late-bound, jumps times, starting from the pointer itself, so p ^ 2 yields p.p.p
-    ''' and p ^ 0 yields p. A fractional count rounds up, e.g. 1.5 makes two jumps. An error stops
-    ''' early and returns the last object reached.
+    ''' Follows instance() late-bound, jumps times, starting from the pointer itself, so p ^ 2
+    ''' yields p.p.p and p ^ 0 yields p. A fractional count rounds up, e.g. 1.5 makes two jumps.
+    ''' An error stops early and returns the last object reached.
     ''' </summary>
     Public Shared Operator ^(ByVal p As pointer(Of T), ByVal jumps As Decimal) As Object
         On Error GoTo ext
