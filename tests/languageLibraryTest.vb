@@ -38,6 +38,9 @@ Public Class languageLibraryTest
             Dim saved As String = IO.File.ReadAllText(mht)
             Check.Contains("multipart/related", saved)
             Check.Contains(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(page)), saved.Replace(vbCrLf, ""))
+            Dim charset As String = Nothing
+            Check.True(responseMetaCharSet(New IO.MemoryStream(System.Text.Encoding.ASCII.GetBytes("<meta charset=""gb2312"">")), charset))
+            Check.Equal("gb2312", charset)
         Finally
             l.Stop()
         End Try
@@ -54,6 +57,16 @@ Public Class languageLibraryTest
         Check.Equal("host.org", server)
         Check.Equal("8080", port)
         Check.Equal(2L, paths.size())
+        user = Nothing
+        position = Nothing
+        Check.True(urlUtils.urlUtils.splitUrl("http://host?mail=a@b.c/x", protocol, user, password, server, port, paths, args, position, unknown))
+        Check.Equal("host", server)
+        Check.Null(user)
+        Check.Equal("mail=a@b.c/x", args(0))
+        Check.True(urlUtils.urlUtils.splitUrl("http://host/a#f?x", protocol, user, password, server, port, paths, args, position, unknown))
+        Check.Equal("a", paths.ToString("|"))
+        Check.Equal(0L, args.size())
+        Check.Equal("f?x", position)
         Dim u As String = "Host.org:80/.well-known/./x/../y"
         Check.True(urlUtils.urlUtils.urlnormalize(u))
         Check.Equal("http://host.org/.well-known/y", u.ToLower())
@@ -177,6 +190,14 @@ Public Class languageLibraryTest
         Check.True(c.handleInput("typed"))
         Check.True(eventually(Function() c.finished))
         Check.Equal("out:hi:typed-0123456789" + vbLf + "ok" + vbLf + "stderr, oops" + vbLf, c.out.ToString())
+        Dim h As New procIOHandle()
+        h.process = New Process()
+        h.process.StartInfo.FileName = "/bin/sleep"
+        h.process.StartInfo.Arguments = "1"
+        h.process.Start()
+        h.start()
+        Check.True(eventually(Function() h.process Is Nothing))
+        h.stop()
     End Sub
 
     Private Shared worked As Integer
@@ -204,6 +225,7 @@ Public Class languageLibraryTest
         IO.File.WriteAllText(IO.Path.Combine(folder, "two.log"), "2")
         Dim r As randomfile = randomfile.create(folder, "*.txt", False)
         Check.Equal("one.txt", IO.Path.GetFileName(r.get()))
+        Check.Equal(0L, syncstream(New IO.MemoryStream(New Byte(9) {}), New IO.MemoryStream(New Byte(3) {})))
 
         Dim ms As New IO.MemoryStream()
         Dim w As New bitwriter()

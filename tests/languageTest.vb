@@ -4,7 +4,8 @@ Public Class languageTest
         Dim file As String = IO.Path.Combine(newFolder(), "t.ini")
         IO.File.WriteAllText(file, "; remark" + vbLf + "[main]" + vbLf + "port=8080" + vbLf + "ratio=0.5 ; tail" + vbLf +
                              "nosuchmachine$timeout=9" + vbLf + hardware.machinename() + "$timeout=5" + vbLf + "timeout=7" + vbLf +
-                             "[other]" + vbLf + "name=x" + vbLf + "machineaddress_a=127.0.0.1 ; the first node" + vbLf)
+                             "[other]" + vbLf + "name=x" + vbLf + "machineaddress_a=127.0.0.1 ; the first node" + vbLf +
+                             "[nosuchmachine$extra]" + vbLf + "k=1" + vbLf + "[tagged]" + vbLf + "blue$color=b" + vbLf)
         Dim c As New configParser()
         Check.True(c.open(file))
         Check.Equal(8080, c.parameter(Of Integer)("main", "port", 1))
@@ -18,6 +19,11 @@ Public Class languageTest
         Check.Equal("127.0.0.1", c.parameter("other", "machineaddress_a", ""))
         Check.False(c.getparameter("other", "none", name, "d"))
         Check.Equal("d", name)
+        Check.False(c.getparameter("extra", "k", name))
+        Dim registered As New configParser()
+        registered.registerEnvironment("blue")
+        Check.True(registered.open(file))
+        Check.Equal("b", registered.parameter("tagged", "color", ""))
         Check.False(c.open(file + ".missing"))
     End Sub
 

@@ -25,6 +25,9 @@ Public Class networkLibraryTest
         Check.True(existingInstance(Process.GetCurrentProcess().ProcessName))
         Dim p As Process = Nothing
         Check.True(startprocess(p, "/bin/sleep", "30"))
+        Dim first As Integer = p.Id
+        Check.True(startprocess(p, "/bin/sleep", "30"))
+        Check.True(eventually(Function() Not Process.GetProcesses().Any(Function(x) x.Id = first)))
         Check.False(p.HasExited)
         Dim pid As Integer = p.Id
         closeProcess(p, 1000, False)
@@ -45,6 +48,12 @@ Public Class networkLibraryTest
         Dim s As String = "a-b-c"
         Check.True(strrplc(s, "-", "+-"))
         Check.Equal("a+-b+-c", s)
+        Dim replaceEmpty As Threading.Tasks.Task(Of Boolean) = Threading.Tasks.Task.Run(Function() strrplc(s, "", "x"))
+        Check.True(replaceEmpty.Wait(5000))
+        Check.False(replaceEmpty.Result)
+        Dim joined As String = "ab"
+        Check.Equal("ab", strncat(joined, "", 3))
+        Check.Equal("AB", cstring(New Byte() {65, 66}))
         Dim shortText As String = "abc"
         cutstring(shortText, 10)
         Check.Equal("abc", shortText)
@@ -118,6 +127,7 @@ Public Class networkLibraryTest
         Check.Equal(0L, s.Seek(0, IO.SeekOrigin.Begin))
         Check.Equal(CByte(10), New IO.BinaryReader(s).ReadByte())
         s.Close()
+        Check.False(s.CanRead)
         Check.False(New binaryStream().CanRead)
     End Sub
 
@@ -226,6 +236,8 @@ Public Class networkLibraryTest
         Dim comparer As New vectorStringComparer(factors)
         rows.Sort(Function(x, y) comparer.Compare(x, y))
         Check.Equal({"b", "c", "a"}, rows.Select(Function(r) r(0)).ToArray())
+        Check.False(comparer.initial(New String() {"x1"}))
+        Check.False(comparer.initial(New String() {"-n"}))
         Dim d As New adjustableDate(New Date(2020, 1, 1))
         Dim later As adjustableDate = d + New adjustableDate(New Date(1, 1, 2))
         Check.True(later.CompareTo(d) > 0)

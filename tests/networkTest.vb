@@ -26,6 +26,11 @@ Public Class networkTest
         Dim server As New tcpServer2()
         AddHandler server.receive, AddressOf answer
         Check.True(server.start(port))
+        Check.False(New tcpServer2().start(port))
+        Dim shown As New nettransData()
+        shown.insert(CType(Nothing, bytes))
+        shown.insert(New bytes())
+        Check.Equal("{fieldCount}2...|{0}...|{0}", shown.display())
         Dim talk As New tcpTalk()
         talk.host = host
         talk.port = port

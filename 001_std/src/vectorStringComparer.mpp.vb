@@ -63,11 +63,13 @@ Public Class vectorStringComparer
 						item.sortMethod = sortMethodDefine.utf8
 						anchor += 1L
 					' The unknown letter is not consumed, so it stays in the text handed to
-					' the column conversion.
+					' the column conversion, which then fails.
 					Case Else
 						item.sortMethod = sortMethodDefine.string
 				End Select
-				item.columnIndex = Convert.ToInt64(stringUtils.strright(factor, length - anchor))
+				If Not Int64.TryParse(stringUtils.strright(factor, length - anchor), item.columnIndex) Then
+					rev = False
+				End If
 			Else
 				rev = False
 			End If

@@ -308,7 +308,8 @@ failed:
 
     If stringUtils.isemptystring(me.filename) = false Then
 
-      r = createImpl(me.filename)
+      ' The name already holds the data path; a full path keeps combineDataFile from adding it again.
+      r = createImpl(IO.Path.GetFullPath(me.filename))
 
     Else
 
@@ -511,6 +512,14 @@ failed:
         stream.Flush()
       End If
 
+      ' A failed write, such as on a full disk, leaves no record: the key is dropped and the file
+      ' cut back to where the record began.
+      If Err.Number <> 0 Then
+        atoms.erase(key)
+        writer.BaseStream.SetLength(CLng(h.keystart))
+        Return False
+      End If
+
       Return true
 
     Else
@@ -632,7 +641,7 @@ failed:
 
       tmp.clear()
 
-      Return true
+      Return Err.Number = 0
 
     End If
 

@@ -210,6 +210,9 @@ Public Class slices : Inherits storoomc.storoomDistrOper
     ' are tried and a new slice is always added.
     retry = slices.size \ 2
 
+    ' The mutex covers the picks and a new slice until it is created and initialised, so no other
+    ' writer reads the list while it grows or picks a slice that is not ready.
+    _debug.assert(slicesmutex.WaitOne, "cannot lock slicesmutex when pick a slice.")
     Do While retry > 0
       pos = rnd(0, slices.size, True, True)
       slice = slices.at(pos)
@@ -221,19 +224,15 @@ Public Class slices : Inherits storoomc.storoomDistrOper
 
     ' Exit Do leaves retry above zero, so a slice found on the last try is still used.
     If (retry = 0) OrElse (slice Is Nothing) Then
-      _debug.assert(slicesmutex.WaitOne, "cannot lock slicesmutex when insert a new slice.")
-
-      ' The mutex covers only appending and fetching the new slice; create and initialSlice run
-      ' after it is released.
       slices.push_back(New slice)
       pos = slices.size - 1
       slice = slices.at(pos)
-      slicesmutex.ReleaseMutex()
 
       _debug.assert(CType(slice, slice).create, "cannot create an empty slice")
       initialSlice(slice)
       _debug.assert(Not slice.full, "a new slice is full, configuration issue")
     End If
+    slicesmutex.ReleaseMutex()
 
     If Not slice.write(key, buff) Then
       raiseError("cannot write data to a not full slice, key " & key & ", slice ID " & Convert.ToString(pos), errorHandle.errorType.error, ChrW(0), False, 0)
@@ -241,7 +240,7 @@ Public Class slices : Inherits storoomc.storoomDistrOper
     End If
 
     ' The cache is updated only after the slice write succeeds.
-    cacheUpdater.write(key, buff)
+    cacheUpdater.write(Me, key, buff)
     Return True
   End Function
 

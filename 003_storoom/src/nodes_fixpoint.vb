@@ -14,7 +14,8 @@ Imports configParser
 Public Partial Class nodes_fixpoint
     Inherits storoomDistrOper
     ''' <summary>
-    ''' Maps each key to the slices holding it. Insert, remove and seekkey all lock on it.
+    ''' Maps each key to the slices holding it. Insert, remove, seekkey, list and the health scan
+    ''' all lock on it.
     ''' </summary>
     Protected listmap As map(Of String, vector(Of storageInterface)) = Nothing
     ''' <summary>
@@ -91,18 +92,21 @@ Public Partial Class nodes_fixpoint
     ''' </summary>
     Protected Function sliceHealth(ByRef slice As storageInterface) As Boolean
         Dim listbuf As map(Of String, vector(Of storageInterface)).iterator = Nothing, i As Long
-        listbuf = listmap.begin()
-        i = slices.size() << 4
-        While i > 0 AndAlso listbuf <> listmap.end()
-            Dim j As Long
-            For j = 0 To (+listbuf).second.size() - 1
-                If ReferenceEquals((+listbuf).second.at(j), slice) Then
-                    Exit While
-                End If
-            Next j
-            listbuf = listbuf + 1
-            i -= 1
-        End While
+        ' The scan holds the listmap lock that writers take.
+        SyncLock listmap
+            listbuf = listmap.begin()
+            i = slices.size() << 4
+            While i > 0 AndAlso listbuf <> listmap.end()
+                Dim j As Long
+                For j = 0 To (+listbuf).second.size() - 1
+                    If ReferenceEquals((+listbuf).second.at(j), slice) Then
+                        Exit While
+                    End If
+                Next j
+                listbuf = listbuf + 1
+                i -= 1
+            End While
+        End SyncLock
         If i = 0 OrElse listbuf = listmap.end() Then
             raiseError("caught the healthStatus changed to health, will import its list again. address " + stornodehost(slice) + ", port " + stornodeportStr(slice), errorType.information, ChrW(0), False, 0)
             ' seems the slice is health again, have to reimport its list. or may get wrong value endwith.
@@ -155,7 +159,7 @@ Public Partial Class nodes_fixpoint
                 slice = listvect.at(ii)
                 If slice IsNot Nothing AndAlso Not slice.full() Then
                     If slice.write(key, buff) Then
-                        cacheUpdater.write(key, buff)
+                        cacheUpdater.write(Me, key, buff)
                         Return True ' every time we add a new key, write function will write to the first node in vector<storageInterface>. cache doesn't store the full node.
                     End If
                 End If
@@ -219,11 +223,13 @@ Public Partial Class nodes_fixpoint
             l.clear()
         End If
         Dim work As map(of String, vector(Of storageInterface)).iterator = Nothing
-        work = listmap.begin()
-        While work <> listmap.end()
-            assert(l.push_back((+work).first), "l.push_back(work.key) returns false.")
-            work = work + 1
-        End While
+        SyncLock listmap
+            work = listmap.begin()
+            While work <> listmap.end()
+                assert(l.push_back((+work).first), "l.push_back(work.key) returns false.")
+                work = work + 1
+            End While
+        End SyncLock
         Return True
     End Function
     Public Overrides Function read(ByVal key As String, byref buff As bytes) As boolean

@@ -78,40 +78,50 @@ Public Class configMonitor
         ' The mutex keeps the change, delete and fail handlers from running at the same time,
         ' since the watcher raises them on other threads.
         assert(mutex.WaitOne, "cannot wait mutex when catch file changed")
-        ' Gives the writing process time to finish before the file is read again.
-        sleep(1000)
-        assert(open(configfile), "failed to re-open configfile " & configfile)
-        If enableRaisingEvents Then
-            ' The flag is true only while user handlers run, so they can tell a reload from an
-            ' ordinary call through refreshing().
-            _configRefreshing = True
-            RaiseEvent ConfigChanged()
-            _configRefreshing = False
-        End If
-        mutex.ReleaseMutex()
+        ' The mutex is released even when the reload or a handler throws.
+        Try
+            ' Gives the writing process time to finish before the file is read again.
+            sleep(1000)
+            assert(open(configfile), "failed to re-open configfile " & configfile)
+            If enableRaisingEvents Then
+                ' The flag is true only while user handlers run, so they can tell a reload from an
+                ' ordinary call through refreshing().
+                _configRefreshing = True
+                RaiseEvent ConfigChanged()
+                _configRefreshing = False
+            End If
+        Finally
+            mutex.ReleaseMutex()
+        End Try
     End Sub
     Private Sub monitor_Deleted(ByVal sender As Object, ByVal e As System.IO.FileSystemEventArgs) Handles monitor.Deleted
         assert(mutex.WaitOne, "cannot wait mutex when catch file deleted")
-        ' Clearing the data makes later lookups fall back to their default values.
-        If closeWhenConfigDeleted Then
-            close()
-        End If
-        If enableRaisingEvents Then
-            _configRefreshing = True
-            RaiseEvent ConfigfileDeleted()
-            _configRefreshing = False
-        End If
-        mutex.ReleaseMutex()
+        Try
+            ' Clearing the data makes later lookups fall back to their default values.
+            If closeWhenConfigDeleted Then
+                close()
+            End If
+            If enableRaisingEvents Then
+                _configRefreshing = True
+                RaiseEvent ConfigfileDeleted()
+                _configRefreshing = False
+            End If
+        Finally
+            mutex.ReleaseMutex()
+        End Try
     End Sub
     Private Sub monitor_failmonitor() Handles monitor.failmonitor
         raiseError("cannot monitor config file, raise a deleted event if enabled.", errorHandle.errorType.warning, Chr(0), False, 0)
         If enableRaisingEvents Then
             ' The mutex is taken only when an event will actually be raised.
             assert(mutex.WaitOne, "cannot wait mutex when catch file deleted")
-            _configRefreshing = True
-            RaiseEvent ConfigfileDeleted()
-            _configRefreshing = False
-            mutex.ReleaseMutex()
+            Try
+                _configRefreshing = True
+                RaiseEvent ConfigfileDeleted()
+                _configRefreshing = False
+            Finally
+                mutex.ReleaseMutex()
+            End Try
         End If
     End Sub
 

@@ -221,9 +221,14 @@ Public Class configParser
         Dim valuePos As Integer
         Dim sections As [set](Of String)
 
-        ' close() also empties curenv, so environments registered before open are dropped and only
-        ' the defaults below apply.
+        ' close() also empties curenv; environments registered before open are kept, and only
+        ' without any do the defaults below apply.
+        Dim registered As [set](Of String) = curenv
+        curenv = Nothing
         close()
+        If registered IsNot Nothing Then
+            curenv = registered
+        End If
 
         If curenv.size = 0 Then
             registerDefaultEnvironments()
@@ -254,10 +259,11 @@ Public Class configParser
                     section = strmid(line, 1, strlen(line) - 2)
                     sections = Nothing
                     If separateEnvironments(section, sections, environmentMark) Then
-                        ' A header without a full match is skipped when a section of that name
-                        ' already exists. Setting section to Nothing makes the lines that follow
-                        ' be ignored.
-                        If match(curenv, sections) <> matchlevel.full AndAlso data.find(section) <> data.end Then
+                        ' A header whose tags do not match is skipped, and one without a full
+                        ' match is skipped when a section of that name already exists. Setting
+                        ' section to Nothing makes the lines that follow be ignored.
+                        If match(curenv, sections) = matchlevel.nomatch OrElse _
+                           (match(curenv, sections) <> matchlevel.full AndAlso data.find(section) <> data.end) Then
                             section = Nothing
                         End If
                     Else

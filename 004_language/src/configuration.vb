@@ -91,7 +91,7 @@ Public Class configuration
         Dim first As String = Nothing
         Dim second As String = Nothing
         Dim item As vector(Of String) = Nothing
-        reader = New StreamReader(New FileStream(filename, FileMode.Open))
+        reader = New StreamReader(New FileStream(filename, FileMode.Open, FileAccess.Read))
         line = Nothing
         first = Nothing
         second = Nothing

@@ -9,7 +9,7 @@ Public Module httpUtils
     ''' Group 2 is everything after charset= up to the last quote before the next "&lt;"; for
     ''' content="text/html; charset=gb2312"&gt; it is gb2312.
     ''' </summary>
-    Public Const metaRegex As String = "<meta([^<]*)charset=([^<]*)" + """"
+    Public Const metaRegex As String = "<meta([^<]*)charset=""?([^<]*)" + """"
     Public Const pathseperator As Char = "/"c
     Public Const httpAddressHeader As String = "http://"
     Public Const httpsAddressHeader As String = "https://"
@@ -78,6 +78,10 @@ Public Module httpUtils
         End If
         request.UserAgent = "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.2; WOW64; SV1; InfoPath.2; .NET CLR 2.0.50727; MS-RTC LM 8; .NET CLR 3.0.04506.30)"
         response = request.GetResponse
+        ' An error status leaves its response in the exception; it is closed to free its connection.
+        If TypeOf Err.GetException() Is WebException AndAlso CType(Err.GetException(), WebException).Response IsNot Nothing Then
+            CType(Err.GetException(), WebException).Response.Close()
+        End If
         request.KeepAlive = False
         Return response IsNot Nothing
     End Function
@@ -244,7 +248,8 @@ Public Module httpUtils
         msg.CreateMHTMLBody(address, CDO.CdoMHTMLFlags.cdoSuppressAll, "", "")
         ' An existing outputFile is overwritten.
         msg.GetStream.SaveToFile(outputFile, ADODB.SaveOptionsEnum.adSaveCreateOverWrite)
-        Return msg.GetStream IsNot Nothing
+        ' A page that cannot be fetched or saved is a failure.
+        Return Err.Number = 0 AndAlso msg.GetStream IsNot Nothing
     End Function
 
 End Module

@@ -73,6 +73,14 @@ Public MustInherit Class procIOHandleBase
         End Set
     End Property
 
+    ''' <summary>
+    ''' Reads _proc once, since process_Exited may clear it between a test and a use.
+    ''' </summary>
+    Protected Friend Function running() As Boolean
+        Dim p As Process = _proc
+        Return p IsNot Nothing AndAlso Not p.HasExited
+    End Function
+
     '#normal do raiseerror thread.
     ''' <summary>
     ''' a tool thread do the error handle, hide the rubbish interface of process IO.
@@ -85,7 +93,7 @@ Public MustInherit Class procIOHandleBase
 
         ' Runs only while the process is alive. Each drained chunk is raised with exited False,
         ' and whatever remains after exit is sent by process_Exited with exited True.
-        While (Not _proc Is Nothing AndAlso Not _proc.HasExited)
+        While running()
 
             If (Not _errstream.empty()) Then
 
@@ -107,7 +115,7 @@ Public MustInherit Class procIOHandleBase
         Dim list As Char()
         list = Nothing
 
-        While (Not _proc Is Nothing AndAlso Not _proc.HasExited)
+        While running()
 
             If (Not _outstream.empty()) Then
 
@@ -126,7 +134,7 @@ Public MustInherit Class procIOHandleBase
     Protected Friend Sub errorInHandle()
 
         Dim c As Char
-        While (Not _proc Is Nothing AndAlso Not _proc.HasExited)
+        While running()
 
             If (readErrorChar(c)) Then
 
@@ -144,7 +152,7 @@ Public MustInherit Class procIOHandleBase
     Protected Friend Sub outputInHandle()
 
         Dim c As Char
-        While (Not _proc Is Nothing AndAlso Not _proc.HasExited)
+        While running()
 
             If (readOutputChar(c)) Then
 
@@ -203,7 +211,9 @@ Public MustInherit Class procIOHandleBase
     Public Sub [stop]()
 
         '<comment>do not close the redirect until process exit.</comment>
-        _proc.WaitForExit()
+        ' After process_Exited has run, _proc is Nothing and there is nothing to wait for.
+        Dim p As Process = _proc
+        If p IsNot Nothing Then p.WaitForExit()
     End Sub
 
     Public Sub New()
@@ -297,8 +307,11 @@ Public Class procIOHandle : Inherits procIOHandleBase
 
         Try
             ' Read returns -1 at end of stream, and Convert.ToChar throws on it, so the method
-            ' returns False and the reader sleeps.
-            c = Convert.ToChar(_proc.StandardError.Read())
+            ' returns False and the reader sleeps. Each stream is read under its own lock, so the
+            ' reader thread and process_Exited never read it at once.
+            SyncLock _proc.StandardError
+                c = Convert.ToChar(_proc.StandardError.Read())
+            End SyncLock
             Return True
         Catch
             Return False
@@ -308,7 +321,9 @@ Public Class procIOHandle : Inherits procIOHandleBase
     Protected Overrides Function readOutputChar(ByRef c As Char) As Boolean
 
         Try
-            c = Convert.ToChar(_proc.StandardOutput.Read())
+            SyncLock _proc.StandardOutput
+                c = Convert.ToChar(_proc.StandardOutput.Read())
+            End SyncLock
             Return True
         Catch
             Return False
@@ -323,7 +338,9 @@ Public Class procIOHandle : Inherits procIOHandleBase
     Protected Overrides Function readErrorToEnd(ByRef s As String) As Boolean
 
         Try
-            s = _proc.StandardError.ReadToEnd()
+            SyncLock _proc.StandardError
+                s = _proc.StandardError.ReadToEnd()
+            End SyncLock
             Return True
         Catch
             Return False
@@ -333,7 +350,9 @@ Public Class procIOHandle : Inherits procIOHandleBase
     Protected Overrides Function readOutputToEnd(ByRef s As String) As Boolean
 
         Try
-            s = _proc.StandardOutput.ReadToEnd()
+            SyncLock _proc.StandardOutput
+                s = _proc.StandardOutput.ReadToEnd()
+            End SyncLock
             Return True
         Catch
             Return False

@@ -5,7 +5,7 @@ Imports std
 ''' and get returns a random path that still exists.
 ''' </summary>
 Public Class randomfile
-    Implements ICloneable
+    Implements ICloneable, IDisposable
 
     Public Class selector
         Public dir As String = ""
@@ -72,13 +72,17 @@ Public Class randomfile
         End Try
 
         If list.Length > 0 Then  ''if no files in this dir, just return null
-            For i As Integer = 0 To list.Length - 1
-                ' Rescans only add paths not already listed. A path that vanished from disk stays
-                ' listed until get draws it.
-                If files().find(list(i)) = -1 Then
-                    files().push_back(list(i))  ''检查一下，首先不要重复添加文件！！！
-                End If
-            Next
+            ' The list is changed and read under its own lock, as the timer rescans on another
+            ' thread.
+            SyncLock files()
+                For i As Integer = 0 To list.Length - 1
+                    ' Rescans only add paths not already listed. A path that vanished from disk
+                    ' stays listed until get draws it.
+                    If files().find(list(i)) = -1 Then
+                        files().push_back(list(i))  ''检查一下，首先不要重复添加文件！！！
+                    End If
+                Next
+            End SyncLock
         End If
 
         Return True
@@ -155,15 +159,17 @@ Public Class randomfile
     Public Function [get]() As String
         Dim index As Int64
 
-        If files().size = 0 Then Return Nothing
+        SyncLock files()
+            If files().size = 0 Then Return Nothing
 
-        index = CLng(rnd(0, files().size, True))
-        While IO.File.Exists(files().at(index)) = False AndAlso files().size > 0
-            files().erase(index)
             index = CLng(rnd(0, files().size, True))
-        End While
+            While files().size > 0 AndAlso IO.File.Exists(files().at(index)) = False
+                files().erase(index)
+                index = CLng(rnd(0, files().size, True))
+            End While
 
-        If files().size > 0 Then Return files().at(index)
+            If files().size > 0 Then Return files().at(index)
+        End SyncLock
 
         Return Nothing
     End Function
@@ -174,6 +180,15 @@ Public Class randomfile
 
         Return _files
     End Function
+
+
+    ''' <summary>
+    ''' Stops the rescans; a running timer otherwise keeps a dropped instance alive.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        timer().Stop()
+        timer().Dispose()
+    End Sub
 
 
     Public Function selectors() As vector(Of selector)

@@ -27,8 +27,8 @@ Public Module streamhandle2
                                      Optional ByVal holdtime As Long = &H7FFFFFFFFFFFFFFFL, _
                                      Optional ByVal sleeptime As Long = -1) As Long
 
-' Any exception, from the stream or from a delegate, is skipped and the loop goes on with the next
-' statement.
+' Any exception from the stream is skipped and the loop goes on with the next statement; one from
+' a delegate, such as a failed write, ends the loop without counting those bytes.
 On Error Resume Next
 
         If s Is Nothing OrElse s.CanRead = False Then
@@ -81,7 +81,9 @@ On Error Resume Next
             readlen = 0
             readlen = s.Read(b, 0, CInt(breadlen))
             If readlen > 0 Then
+                Err.Clear()
                 readmulti(b, 0, readlen)
+                If Err.Number <> 0 Then Exit While
                 pos += readlen
             End If
 
@@ -94,7 +96,9 @@ On Error Resume Next
                     retrytimes = retrytimes - 1
                     If sleeptime > 0 Then sleep(CInt(sleeptime))
                 Else
+                    Err.Clear()
                     readsingle(CByte(b0))
+                    If Err.Number <> 0 Then Exit While
                     pos += 1
                 End If
             End If

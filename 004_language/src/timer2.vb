@@ -237,9 +237,14 @@ Public Class timer2
 
         ''step 2: execute valid calls ( pass interval )
         i = 0
-        ' The size is re-read on each pass, so calls added during this round may run in it.
+        ' The size is re-read on each pass, so calls added during this round may run in it. Each
+        ' call is taken under the calls lock that addcall holds, and run outside it.
+        Dim c As callType = Nothing
         While i < calls.size
-            startcall(calls.at(i))
+            SyncLock calls
+                c = calls.at(i)
+            End SyncLock
+            startcall(c)
             i += 1
         End While
     End Sub

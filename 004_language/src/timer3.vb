@@ -193,17 +193,20 @@ Public Module timer3
 
     Public Sub unittest()
         Dim counter As Int64
-        Dim t As System.Threading.Thread = Nothing
+        Dim t(3) As System.Threading.Thread
 
         counter = 0
-        ' Starts four threads running unittestThread, so addcall and removecall run concurrently.
+        ' Starts four threads running unittestThread, so addcall and removecall run concurrently,
+        ' and waits for all of them.
         Do While counter <= 3
-            t = New Threading.Thread(AddressOf unittestThread)
-            t.Start()
+            t(CInt(counter)) = New Threading.Thread(AddressOf unittestThread)
+            t(CInt(counter)).Start()
 
             counter += 1
         Loop
 
-        t.Join()
+        For Each thread As System.Threading.Thread In t
+            thread.Join()
+        Next
     End Sub
 End Module

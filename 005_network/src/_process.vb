@@ -22,8 +22,8 @@ Public Module _process
             _debug.assert(answer.Length <= 2, "already have more then two instances?")
         End If
 
-        ' Only exactly two matches return True.
-        Return answer.Length = 2
+        ' Two or more matches mean another copy runs.
+        Return answer.Length >= 2
     End Function
 
     Public Function existingInstance(ByVal appname As String) As Boolean
@@ -125,8 +125,10 @@ Public Module _process
         If proc Is Nothing = True Then
             proc = New Process
         Else
-            ' Uses the asynchronous default, so this returns before the old process has exited.
+            ' Uses the asynchronous default, so this returns before the old process has exited;
+            ' the old object goes to the close thread and a new one starts the new process.
             closeProcess(proc)
+            proc = New Process
         End If
 
         If Path.IsPathRooted(app) = False Then

@@ -63,11 +63,13 @@ Public Module _time
 	''' <remarks></remarks>
 	Public Function shortTime(Optional ByVal datetimeSeperator As String = " ", _
 			Optional ByVal dateSeperator As String = "-", Optional ByVal timeSeperator As String = ":") As String
-		Return strright(Convert.ToString(Now.Year), 2) & dateSeperator _
-				& strrfill(Convert.ToString(Now.Month), "0", 2) & dateSeperator _
-				& strrfill(Convert.ToString(Now.Day), "0", 2) & datetimeSeperator _
-				& strrfill(Convert.ToString(Now.Hour), "0", 2) & timeSeperator _
-				& strrfill(Convert.ToString(Now.Minute), "0", 2) & timeSeperator _
-				& strrfill(Convert.ToString(Now.Second), "0", 2)
+		' The clock is read once, so every part is of the same moment.
+		Dim n As Date = Now
+		Return strright(Convert.ToString(n.Year), 2) & dateSeperator _
+				& strrfill(Convert.ToString(n.Month), "0", 2) & dateSeperator _
+				& strrfill(Convert.ToString(n.Day), "0", 2) & datetimeSeperator _
+				& strrfill(Convert.ToString(n.Hour), "0", 2) & timeSeperator _
+				& strrfill(Convert.ToString(n.Minute), "0", 2) & timeSeperator _
+				& strrfill(Convert.ToString(n.Second), "0", 2)
 	End Function
 End Module

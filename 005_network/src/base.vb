@@ -171,7 +171,7 @@ Public Module base
         Loop
         memorySizeDisplay = Convert.ToString(tmp)
 
-        Dim dotpos As Integer = memorySizeDisplay.IndexOf("."c)
+        Dim dotpos As Integer = memorySizeDisplay.IndexOf(Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator)
         If dotpos <> -1 Then
             ' The text is cut, not rounded, after two decimals.
             memorySizeDisplay = strleft(memorySizeDisplay, dotpos + 3) 'left two number after the dot

@@ -55,8 +55,9 @@ Public Class binaryStream
         Dim i As Integer = 0
 
         If Me.CanRead = True Then
-            If buffer.Length < count Then
-                ReDim buffer(count - 1)
+            ' Only what fits in the caller's buffer is read.
+            If buffer.Length < offset + count Then
+                count = buffer.Length - offset
             End If
 
             For i = 0 To count - 1
@@ -104,9 +105,21 @@ Public Class binaryStream
         Me.open(filename, openAccess, openShare)
     End Sub
 
+    ''' <summary>
+    ''' Closes the file, so that its number and handle are free again.
+    ''' </summary>
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If Me.filepoint <> closed Then
+            FileClose(Me.filepoint)
+            Me.filepoint = closed
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
     Public Sub open(ByRef filename As String, ByVal openAccess As OpenAccess, ByVal openShare As OpenShare)
-        ' FreeFile picks an unused file number, so each open gets its own handle. The position
-        ' starts again at 0.
+        ' A file already open is closed first. FreeFile picks an unused file number, so each open
+        ' gets its own handle. The position starts again at 0.
+        Dispose(True)
         Me.filepoint = FreeFile()
         FileOpen(Me.filepoint, filename, OpenMode.Binary, openAccess, openShare)
         Me.offset = 0

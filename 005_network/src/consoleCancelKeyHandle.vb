@@ -34,9 +34,9 @@ Public Module consoleCancelKeyHandle
         _consoleExtSignal = True
 
         If _registerConsoleExtHandle Then
-            ' Blocks until consoleExtHandleFinish has been called. The flag is never cleared, so
-            ' after the first call both waits pass immediately.
-            Call waitConsoleExtHandleFinish()
+            ' The subscriber, or the program's main loop, sets the finish flag; this blocks until
+            ' it has. The flag is never cleared, so after the first call the wait passes
+            ' immediately.
             RaiseEvent consoleCancelKeyEvent( _
                 _consoleExtHandleFinish)
             Call waitConsoleExtHandleFinish()

@@ -261,7 +261,7 @@ Public Module file_directory
     Public Function GetShortPathNameEx(ByVal longname As String,
             ByRef shortname As String) As Boolean
         Dim ps As New System.Text.StringBuilder(260)
-        If (winapi.GetShortPathName(longname, ps, ps.MaxCapacity) > 0) Then
+        If (winapi.GetShortPathName(longname, ps, ps.Capacity) > 0) Then
             shortname = ps.ToString()
             Return True
         End If

@@ -28,6 +28,17 @@ Public Class saferFileSystemWatcher
         timer.Start()
     End Sub
 
+    ''' <summary>
+    ''' The timer stops with the watcher.
+    ''' </summary>
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If timer IsNot Nothing Then
+            timer.Stop()
+            timer.Dispose()
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
     <System.Security.Permissions.PermissionSet(System.Security.Permissions.SecurityAction.Demand, Name:="FullTrust")> _
     Private Sub timer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles timer.Elapsed
         ' A stopped watcher is left alone; the periodic re-arm only applies while watching.

@@ -399,7 +399,8 @@ Public Module stringUtils
 
 		ret = New StringBuilder()
 		idx = 0
-		Do While v(CInt(idx)) <> 0
+		' A buffer with no zero byte ends at its last byte.
+		Do While idx < v.Length AndAlso v(CInt(idx)) <> 0
 			ret.Append(Chr(v(CInt(idx))))
 			idx = idx + 1
 		Loop
@@ -1026,7 +1027,8 @@ Public Module stringUtils
 	''' <returns></returns>
 	''' <remarks></remarks>
 	Public Function strrplc(ByRef s As String, ByVal from As String, ByVal [to] As String) As Boolean
-		If isemptystring(s) Then
+		' An empty from is found everywhere, so nothing is replaced.
+		If isemptystring(s) OrElse isemptystring(from) Then
 			Return False
 		End If
 
@@ -1106,7 +1108,7 @@ Public Module stringUtils
 				impl(dest, src)
 				count = count - 1
 			Loop
-		Else
+		ElseIf srclen = 1 Then
 			impl(dest, New String(src(0), CInt(count)))
 		End If
 

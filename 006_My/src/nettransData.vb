@@ -291,7 +291,15 @@ Public Class nettransData
         ' The upper bound is inclusive, so up to displayRange+1 fields are listed.
         For index = 0 To base.min(_field.size - 1, displayRange)
             fieldNow = take(index)
-            _escape.convertString(System.Text.Encoding.UTF8.GetString(fieldNow.data, 0, base.min(fieldNow.size, halfBuff)), typeMode)
+            ' A Nothing field shows as an empty one, and a field without data has no text.
+            If fieldNow Is Nothing Then
+                fieldNow = New bytes()
+            End If
+            If fieldNow.data Is Nothing Then
+                typeMode = Nothing
+            Else
+                _escape.convertString(System.Text.Encoding.UTF8.GetString(fieldNow.data, 0, base.min(fieldNow.size, halfBuff)), typeMode)
+            End If
 
             ret &= "."
             ret &= "."

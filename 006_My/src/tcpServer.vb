@@ -221,10 +221,13 @@ Public Class tcpServer
         handle = generatehandleInstance()
         handle.client = _client
         ' holdtime is in milliseconds: the default 30000 gives 30-second socket timeouts. CInt
-        ' limits it to the Int32 range.
-        handle.client.ReceiveTimeout = CInt(holdtime)
-        handle.client.SendTimeout = CInt(holdtime)
-        handle.client.NoDelay = True
+        ' limits it to the Int32 range. A client that closed right after the accept is refused by
+        ' the setter; its handle still starts, ends at once and gives its count back.
+        If handle.client IsNot Nothing Then
+            handle.client.ReceiveTimeout = CInt(holdtime)
+            handle.client.SendTimeout = CInt(holdtime)
+            handle.client.NoDelay = True
+        End If
         ' CType throws unless this server is a tcpServer2.
         handle._caller = CType(Me, tcpServer2)
         handle._blanktime = _time.ticksToMilliseconds(Now.Ticks)
@@ -295,7 +298,12 @@ Public Class tcpServer
             If _tcpListener.Active Then
                 'unless begin first instance in a new thread, the first instance blocks the caller until startup finished.
                 'that's far from what we like.
+                ' An error that ends the listen loop before a stop is a failure.
+                Err.Clear()
                 startListen()
+                If Err.Number <> 0 AndAlso Not _extsignal Then
+                    Return False
+                End If
             Else
                 Return False
             End If

@@ -26,7 +26,8 @@ public class tcpServerAngel
 		while thread.isAlive() andAlso not(active())
 			sleep(16)
 		end while
-		return true
+		' a start that failed has ended the thread without the server becoming active.
+		return active()
 	end function
 	
 	

@@ -74,12 +74,16 @@ Public Class storoomDistrOper
     ''' </summary>
     Protected Function isHealthSlice(ByVal slice As storageInterface) As Boolean
         Dim i As Int32
-        Dim size As Int64 = unhealthSlices.size()
-        For i = 0 To size - 1
-            If unhealthSlices.at(i) Is slice Then
-                Exit For
-            End If
-        Next
+        Dim size As Int64
+        ' The cleaner changes the list under the same lock.
+        SyncLock unhealthSlices
+            size = unhealthSlices.size()
+            For i = 0 To size - 1
+                If unhealthSlices.at(i) Is slice Then
+                    Exit For
+                End If
+            Next
+        End SyncLock
 
         ' i equals size only when the loop ran to the end without Exit For.
         Return i = size
@@ -91,7 +95,9 @@ Public Class storoomDistrOper
         On Error Resume Next
         ' Every slice starts in the unhealthy list. canwork refuses a slice until a pass below
         ' finds it healthy and removes it from that list.
-        unhealthSlices.push_back(slices)
+        SyncLock unhealthSlices
+            unhealthSlices.push_back(slices)
+        End SyncLock
         Do
             Dim i As Int32 = 0
             While i < unhealthSlices.size()
@@ -99,17 +105,19 @@ Public Class storoomDistrOper
                     If Not sliceHealthHandle Is Nothing Then
                         If Not sliceHealthHandle(unhealthSlices.at(i)) Then
                             raiseError("sliceHealthHandle returns false.", errorHandle.errorType.system, ChrW(0), False, 0)
-                            ' i is not advanced, so a slice whose handler keeps returning False is
-                            ' checked again straight away.
+                            ' The slice stays listed and is checked again on the next pass.
+                            i += 1
                             Continue While
                         End If
                     End If
                     ' erase shifts the next slice down to position i, which is why i is not
                     ' advanced on this branch.
-                    assert(unhealthSlices.[erase](i), "unhealthSlices.erase(i) returns false.")
+                    SyncLock unhealthSlices
+                        assert(unhealthSlices.[erase](i), "unhealthSlices.erase(i) returns false.")
+                    End SyncLock
                     ' The set of working slices changed, so the capacity and value size totals
                     ' cached over all slices are dropped.
-                    cacheUpdater.slicesCleaner()
+                    cacheUpdater.slicesCleaner(Me)
                 Else
                     i += 1
                 End If
@@ -121,6 +129,7 @@ Public Class storoomDistrOper
                     If Not sliceUnhealthHandle Is Nothing Then
                         If Not sliceUnhealthHandle(slices.at(i)) Then
                             raiseError("sliceUnhealthHandle returns false.", errorHandle.errorType.system, ChrW(0), False, 0)
+                            i += 1
                             Continue While
                         End If
                         ' The handler may have brought the slice back. In that case it stays out
@@ -133,8 +142,10 @@ Public Class storoomDistrOper
                     ' Here isHealthSlice means "not yet listed". A slice that stays unhealthy is
                     ' added once, and the caches are cleared only when it is first detected.
                     If isHealthSlice(slices.at(i)) Then
-                        assert(unhealthSlices.push_back(slices.at(i)), "thisroundUnhealth.push_back(slices(i)) returns false.")
-                        cacheUpdater.slicesCleaner()
+                        SyncLock unhealthSlices
+                            assert(unhealthSlices.push_back(slices.at(i)), "thisroundUnhealth.push_back(slices(i)) returns false.")
+                        End SyncLock
+                        cacheUpdater.slicesCleaner(Me)
                     End If
                     i += 1
                 Else
@@ -174,7 +185,7 @@ Public Class storoomDistrOper
         ' slice that held the old value.
         rtn = delete(key, slices) AndAlso write(key, buff, slice)
         If rtn Then
-            cacheUpdater.modify(key, buff, slice)
+            cacheUpdater.modify(Me, key, buff, slice)
         End If
 
         Return rtn
@@ -221,8 +232,8 @@ Public Class storoomDistrOper
         i = startIndex
         Do
             slice = slices.at(i)
-            ' Only a null slice and full() are checked here. The unhealthy list is not consulted.
-            If Not slice Is Nothing AndAlso Not slice.full() Then
+            ' A null, full or unhealthy slice is skipped.
+            If Not slice Is Nothing AndAlso isHealthSlice(slice) AndAlso Not slice.full() Then
                 found = True
                 Exit Do
             End If
@@ -244,7 +255,7 @@ Public Class storoomDistrOper
             Return False
         End If
 
-        cacheUpdater.write(key, buff)
+        cacheUpdater.write(Me, key, buff)
         Return True
     End Function
 
@@ -286,7 +297,7 @@ Public Class storoomDistrOper
             Return False
         End If
 
-        cacheUpdater.retire()
+        cacheUpdater.retire(Me)
         Return rtn
     End Function
 
@@ -310,7 +321,7 @@ Public Class storoomDistrOper
             Return True
         End If
 
-        cacheUpdater.empty(rtn)
+        cacheUpdater.empty(Me, rtn)
         Return rtn
     End Function
 
@@ -341,7 +352,7 @@ Public Class storoomDistrOper
             Return False
         End If
 
-        cacheUpdater.close()
+        cacheUpdater.close(Me)
         Return rtn
     End Function
 
@@ -358,7 +369,7 @@ Public Class storoomDistrOper
             Return False
         End If
 
-        cacheUpdater.open()
+        cacheUpdater.open(Me)
         Return rtn
     End Function
 
@@ -379,7 +390,7 @@ Public Class storoomDistrOper
             Return False
         End If
 
-        cacheUpdater.seek(key, rtn)
+        cacheUpdater.seek(Me, key, rtn)
         Return rtn
     End Function
 
@@ -393,14 +404,15 @@ Public Class storoomDistrOper
         End If
 
         Dim rtn As Boolean = False
-        ' readInfo appends the data of every slice whose read succeeds.
+        ' readInfo appends the data of every slice whose read succeeds, onto an empty buffer.
+        buff = Nothing
         If Not distrOperation(Of readInfo, String, bytes)(key, buff, AddressOf readInfo.createInfo, slices) Then
             raiseError("cannot finish distrOperation when read", errorHandle.errorType.warning, ChrW(0), False, 0)
             rtn = False
         ElseIf buff Is Nothing Then
             rtn = False
         Else
-            cacheUpdater.read(key, buff)
+            cacheUpdater.read(Me, key, buff)
             rtn = True
         End If
 
@@ -441,7 +453,7 @@ Public Class storoomDistrOper
         End If
 
         If rtn Then
-            cacheUpdater.delete(key)
+            cacheUpdater.delete(Me, key)
         End If
         Return rtn
     End Function
@@ -463,7 +475,7 @@ Public Class storoomDistrOper
             Return True
         End If
 
-        cacheUpdater.full(rtn)
+        cacheUpdater.full(Me, rtn)
         Return rtn
     End Function
 
@@ -477,10 +489,11 @@ Public Class storoomDistrOper
         End If
 
         Dim arg As Boolean = False
-        ' capInfo adds each slice's capacity into cap; a slice whose call fails adds nothing.
-        ' valuesize and sizeof sum in the same way.
+        ' capInfo adds each slice's capacity into cap, from zero; a slice whose call fails adds
+        ' nothing. valuesize and sizeof sum in the same way.
+        cap = 0
         If distrOperation(Of capInfo, Boolean, UInt64)(arg, cap, AddressOf capInfo.createInfo, slices) Then
-            cacheUpdater.capacity(cap)
+            cacheUpdater.capacity(Me, cap)
             Return True
         End If
 
@@ -498,8 +511,9 @@ Public Class storoomDistrOper
         End If
 
         Dim arg As Boolean = False
+        sz = 0
         If distrOperation(Of sizeInfo, Boolean, UInt64)(arg, sz, AddressOf sizeInfo.createInfo, slices) Then
-            cacheUpdater.valuesize(sz)
+            cacheUpdater.valuesize(Me, sz)
             Return True
         End If
 
@@ -516,8 +530,9 @@ Public Class storoomDistrOper
             Return True
         End If
 
+        size = 0
         If distrOperation(Of sizeofInfo, String, UInt64)(key, size, AddressOf sizeofInfo.createInfo, slices) Then
-            cacheUpdater.sizeof(key, size)
+            cacheUpdater.sizeof(Me, key, size)
             Return True
         End If
 
@@ -541,20 +556,17 @@ Public Class storoomDistrOper
         fullcache = New cacheManager(Of String, Boolean)(1, True, -1)
         valuesizecache = New cacheManager(Of String, UInt64)(1, True, -1)
         sizeofcache = New cacheManager(Of String, UInt64)(cachesize, True, -1)
-        ' caller is Shared, so every cacheUpdater call acts on the most recently constructed
-        ' instance, using its enablecache and its caches.
-        cacheUpdater.caller = Me
         modifying = New map(Of UInt32, Threading.Mutex)()
     End Sub
 
     Protected Friend Class cacheUpdater
-        Public Shared caller As storoomDistrOper = Nothing
+        ' Each call names the instance whose enablecache and caches it acts on.
 
         ''' <summary>
         ''' This is called when a slice changes health. Only the totals summed over slices are
         ''' dropped.
         ''' </summary>
-        Public Shared Sub slicesCleaner()
+        Public Shared Sub slicesCleaner(ByVal caller As storoomDistrOper)
             assert(Not caller Is Nothing, "caller is nothing before do cache cleaning.")
             If caller.enablecache Then
                 caller.valuesizecache.clear()
@@ -562,7 +574,7 @@ Public Class storoomDistrOper
             End If
         End Sub
 
-        Public Shared Sub modify(ByVal key As String, ByVal buff As bytes, ByVal slice As storageInterface)
+        Public Shared Sub modify(ByVal caller As storoomDistrOper, ByVal key As String, ByVal buff As bytes, ByVal slice As storageInterface)
             assert(Not caller Is Nothing, "caller is nothing before do cache cleaning.")
             If caller.enablecache Then
                 caller.valuecache.add(key, buff)
@@ -578,7 +590,7 @@ Public Class storoomDistrOper
             End If
         End Sub
 
-        Public Shared Sub write(ByVal key As String, ByVal buff As bytes)
+        Public Shared Sub write(ByVal caller As storoomDistrOper, ByVal key As String, ByVal buff As bytes)
             assert(Not caller Is Nothing, "caller is nothing before do cache cleaning.")
             Dim size As Int64
             If caller.enablecache Then
@@ -599,7 +611,7 @@ Public Class storoomDistrOper
             End If
         End Sub
 
-        Public Shared Sub retire()
+        Public Shared Sub retire(ByVal caller As storoomDistrOper)
             assert(Not caller Is Nothing, "caller is nothing before do cache cleaning.")
             If caller.enablecache Then
                 caller.valuecache.clear()
@@ -613,14 +625,14 @@ Public Class storoomDistrOper
             End If
         End Sub
 
-        Public Shared Sub empty(ByVal rtn As Boolean)
+        Public Shared Sub empty(ByVal caller As storoomDistrOper, ByVal rtn As Boolean)
             assert(Not caller Is Nothing, "caller is nothing before do cache cleaning.")
             If caller.enablecache Then
                 caller.emptycache.add("", rtn)
             End If
         End Sub
 
-        Public Shared Sub close()
+        Public Shared Sub close(ByVal caller As storoomDistrOper)
             assert(Not caller Is Nothing, "caller is nothing before do cache cleaning.")
             If caller.enablecache Then
                 caller.valuecache.clear()
@@ -633,7 +645,7 @@ Public Class storoomDistrOper
             End If
         End Sub
 
-        Public Shared Sub open()
+        Public Shared Sub open(ByVal caller As storoomDistrOper)
             assert(Not caller Is Nothing, "caller is nothing before do cache cleaning.")
             If caller.enablecache Then
                 caller.capacitycache.clear()
@@ -641,14 +653,14 @@ Public Class storoomDistrOper
             End If
         End Sub
 
-        Public Shared Sub seek(ByVal key As String, ByVal rtn As Boolean)
+        Public Shared Sub seek(ByVal caller As storoomDistrOper, ByVal key As String, ByVal rtn As Boolean)
             assert(Not caller Is Nothing, "caller is nothing before do cache cleaning.")
             If caller.enablecache Then
                 caller.seekcache.add(key, rtn)
             End If
         End Sub
 
-        Public Shared Sub read(ByVal key As String, ByVal buff As bytes)
+        Public Shared Sub read(ByVal caller As storoomDistrOper, ByVal key As String, ByVal buff As bytes)
             assert(Not caller Is Nothing, "caller is nothing before do cache cleaning.")
             If caller.enablecache Then
                 caller.valuecache.add(key, buff)
@@ -656,7 +668,7 @@ Public Class storoomDistrOper
             End If
         End Sub
 
-        Public Shared Sub delete(ByVal key As String)
+        Public Shared Sub delete(ByVal caller As storoomDistrOper, ByVal key As String)
             assert(Not caller Is Nothing, "caller is nothing before do cache cleaning.")
             If caller.enablecache Then
                 caller.valuecache.[erase](key)
@@ -672,28 +684,28 @@ Public Class storoomDistrOper
             End If
         End Sub
 
-        Public Shared Sub full(ByVal rtn As Boolean)
+        Public Shared Sub full(ByVal caller As storoomDistrOper, ByVal rtn As Boolean)
             assert(Not caller Is Nothing, "caller is nothing before do cache cleaning.")
             If caller.enablecache Then
                 caller.fullcache.add("", rtn)
             End If
         End Sub
 
-        Public Shared Sub capacity(ByVal cap As UInt64)
+        Public Shared Sub capacity(ByVal caller As storoomDistrOper, ByVal cap As UInt64)
             assert(Not caller Is Nothing, "caller is nothing before do cache cleaning.")
             If caller.enablecache Then
                 caller.capacitycache.add("", cap)
             End If
         End Sub
 
-        Public Shared Sub valuesize(ByVal sz As UInt64)
+        Public Shared Sub valuesize(ByVal caller As storoomDistrOper, ByVal sz As UInt64)
             assert(Not caller Is Nothing, "caller is nothing before do cache cleaning.")
             If caller.enablecache Then
                 caller.valuesizecache.add("", sz)
             End If
         End Sub
 
-        Public Shared Sub sizeof(ByVal key As String, ByVal sz As UInt64)
+        Public Shared Sub sizeof(ByVal caller As storoomDistrOper, ByVal key As String, ByVal sz As UInt64)
             assert(Not caller Is Nothing, "caller is nothing before do cache cleaning.")
             If caller.enablecache Then
                 caller.sizeofcache.add(key, sz)

@@ -96,8 +96,9 @@ Public Module urlUtils
                 'user:password
                 i = url.IndexOf("@"c)
                 ' Everything before the first "@" is user info, and a ":" inside it splits user
-                ' from password. For example, "u:p@host" gives user "u" and password "p".
-                If Not i = -1 Then
+                ' from password. For example, "u:p@host" gives user "u" and password "p". An "@"
+                ' after the first "/", "?" or "#" belongs to the path, query or fragment.
+                If Not i = -1 AndAlso (url.IndexOfAny("/?#".ToCharArray()) = -1 OrElse i < url.IndexOfAny("/?#".ToCharArray())) Then
                     user = strleft(url, i)
                     url = strmid(url, i + 1, -1)
 
@@ -111,10 +112,8 @@ Public Module urlUtils
 
             If Not isemptystring(url) Then
                 '-----------------------------------------------------
-                '得到server, server以"/"，"?"，"#" 分割
-                i = url.IndexOf("/"c)
-                If i = -1 Then i = url.IndexOf("?"c)
-                If i = -1 Then i = url.IndexOf("#"c)
+                '得到server, server以"/"，"?"，"#" 分割, at whichever comes first
+                i = url.IndexOfAny("/?#".ToCharArray())
                 ' With no delimiter, the rest is all server. url becomes Nothing so the later
                 ' steps skip.
                 If i = -1 Then
@@ -141,10 +140,9 @@ Public Module urlUtils
             '-----------------------------------------------------
             '获得paths
             If Not isemptystring(url) AndAlso url.Chars(0) = "/"c Then
-                ' The leading "/" is dropped and the path ends at "?", or else at "#". For
+                ' The leading "/" is dropped and the path ends at the first "?" or "#". For
                 ' example, "/a/b?x=1" hands "a/b" to be split and leaves "?x=1".
-                i = url.IndexOf("?"c)
-                If i = -1 Then i = url.IndexOf("#"c)
+                i = url.IndexOfAny("?#".ToCharArray())
                 l = Nothing
                 If i = -1 Then
                     l = strmid(url, 1, -1)
