@@ -145,9 +145,9 @@ Public Partial Class nodes_fixpoint
         Return True
     End Function
     ''' <summary>
-    ''' Slices already holding the key are tried first, in order, skipping full ones, so an
-    ''' existing key stays where it is. Otherwise the base write picks a slice through the ByRef
-    ''' slice, and that slice is then recorded.
+    ''' Slices already holding the key are tried first, in order, skipping full and unhealthy ones,
+    ''' so an existing key stays where it is. Otherwise the base write picks a slice through the
+    ''' ByRef slice, and that slice is then recorded.
     ''' </summary>
     Protected Overloads Overrides Function write(ByVal key As String, ByVal buff As bytes, ByRef slice As storageInterface) As Boolean
         Dim listvect As vector(Of storageInterface) = Nothing
@@ -157,7 +157,7 @@ Public Partial Class nodes_fixpoint
             Dim ii As Integer
             For ii = 0 To listvect.size() - 1
                 slice = listvect.at(ii)
-                If slice IsNot Nothing AndAlso Not slice.full() Then
+                If slice IsNot Nothing AndAlso isHealthSlice(slice) AndAlso Not slice.full() Then
                     If slice.write(key, buff) Then
                         cacheUpdater.write(Me, key, buff)
                         Return True ' every time we add a new key, write function will write to the first node in vector<storageInterface>. cache doesn't store the full node.
