@@ -79,8 +79,9 @@ Public Module httpUtils
         request.UserAgent = "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.2; WOW64; SV1; InfoPath.2; .NET CLR 2.0.50727; MS-RTC LM 8; .NET CLR 3.0.04506.30)"
         response = request.GetResponse
         ' An error status leaves its response in the exception; it is closed to free its connection.
-        If TypeOf Err.GetException() Is WebException AndAlso CType(Err.GetException(), WebException).Response IsNot Nothing Then
-            CType(Err.GetException(), WebException).Response.Close()
+        Dim webError As WebException = convertor.convertor.cast(Of WebException)(Err.GetException(), False)
+        If webError IsNot Nothing AndAlso webError.Response IsNot Nothing Then
+            webError.Response.Close()
         End If
         request.KeepAlive = False
         Return response IsNot Nothing

@@ -95,10 +95,11 @@ Public Module urlUtils
                 '-----------------------------------------------------
                 'user:password
                 i = url.IndexOf("@"c)
+                Dim pathStart As Integer = url.IndexOfAny("/?#".ToCharArray())
                 ' Everything before the first "@" is user info, and a ":" inside it splits user
                 ' from password. For example, "u:p@host" gives user "u" and password "p". An "@"
                 ' after the first "/", "?" or "#" belongs to the path, query or fragment.
-                If Not i = -1 AndAlso (url.IndexOfAny("/?#".ToCharArray()) = -1 OrElse i < url.IndexOfAny("/?#".ToCharArray())) Then
+                If Not i = -1 AndAlso (pathStart = -1 OrElse i < pathStart) Then
                     user = strleft(url, i)
                     url = strmid(url, i + 1, -1)
 
