@@ -83,6 +83,57 @@ Public Class networkTest
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A second source's message reaches the gate while the first source's value is still being
+    ''' written to the destination: a small receive window there keeps that write going.
+    ''' </summary>
+    <Fact>
+    Public Sub aGateRelaysTwoSourcesAtOnce()
+        Dim dest As New Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, freePort())
+        dest.Server.ReceiveBufferSize = 4096
+        dest.Start()
+        Dim gate As New tcpTalkGate()
+        gate.destaddress = host
+        gate.destport = CStr(CType(dest.LocalEndpoint, System.Net.IPEndPoint).Port)
+        Dim gatePort As Integer = freePort()
+        Check.True(gate.start(gatePort))
+        Dim source As Func(Of Integer, Boolean) = Function(size As Integer)
+                                                      Dim talk As New tcpTalk()
+                                                      talk.host = host
+                                                      talk.port = gatePort
+                                                      talk.holdtime = 30000
+                                                      talk.sendData.insert(New bytes(New Byte(size - 1) {}))
+                                                      Return talk.talk() AndAlso talk.receiveData.take(Of String)(0) = "suc"
+                                                  End Function
+        Dim answer As Func(Of Net.Sockets.TcpClient, Task(Of Long)) =
+            Function(relay As Net.Sockets.TcpClient) Task.Run(Function()
+                                                                  Dim got As nettransData = Nothing
+                                                                  Dim reply As New nettransData()
+                                                                  reply.insert("suc")
+                                                                  If tcpTransBase.tcpTransBase.receive(relay, got, 30000) AndAlso tcpTransBase.tcpTransBase.send(relay, reply, 5000) Then
+                                                                      Return got.take(0).size
+                                                                  End If
+                                                                  Return -1L
+                                                              End Function)
+        Try
+            Dim first As Task(Of Boolean) = Task.Run(Function() source(4 * 1024 * 1024))
+            Dim firstRelay As Net.Sockets.TcpClient = dest.AcceptTcpClient()
+            Threading.Thread.Sleep(1000)
+            Dim second As Task(Of Boolean) = Task.Run(Function() source(1))
+            Dim secondRelay As Task(Of Net.Sockets.TcpClient) = dest.AcceptTcpClientAsync()
+            ' a source whose talk shares the first one's timer thread is relayed after it.
+            secondRelay.Wait(5000)
+            Dim firstSize As Task(Of Long) = answer(firstRelay)
+            Check.Equal(1L, answer(secondRelay.Result).Result)
+            Check.True(second.Result)
+            Check.Equal(4L * 1024 * 1024, firstSize.Result)
+            Check.True(first.Result)
+        Finally
+            gate.stop()
+            dest.Stop()
+        End Try
+    End Sub
+
     Private Class lineHandle
         Inherits udpHandle
         Public Sub New(ByVal localport As Integer, ByVal remoteport As Integer)

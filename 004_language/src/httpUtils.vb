@@ -247,9 +247,11 @@ Public Module httpUtils
         ' cdoSuppressAll leaves out images, frames, objects, sounds and style sheets, so only the
         ' page itself is stored.
         msg.CreateMHTMLBody(address, CDO.CdoMHTMLFlags.cdoSuppressAll, "", "")
+        ' A page that cannot be fetched is a failure, and an existing outputFile is kept.
+        If Err.Number <> 0 Then Return False
         ' An existing outputFile is overwritten.
         msg.GetStream.SaveToFile(outputFile, ADODB.SaveOptionsEnum.adSaveCreateOverWrite)
-        ' A page that cannot be fetched or saved is a failure.
+        ' A page that cannot be saved is a failure.
         Return Err.Number = 0 AndAlso msg.GetStream IsNot Nothing
     End Function
 

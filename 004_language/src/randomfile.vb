@@ -123,6 +123,8 @@ Public Class randomfile
         If f.add(dir, filter, includeSubFolders) Then
             Return f
         Else
+            ' The dropped instance stops its timer, which would otherwise keep rescanning.
+            f.Dispose()
             Return Nothing
         End If
     End Function

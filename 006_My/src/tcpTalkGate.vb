@@ -64,24 +64,31 @@ Public Class tcpTalkGate
 	private sub server_receive(byval handle as tcpServer2.talkHandle) handles server.receive
 		dim addr as ipaddress = handle.remoteIPEndPoint()
 		dim i as std.xtree(of std.map(of ipaddress, tcpTalk).signedPair).iterator = nothing
-		' a source idle past its talk's livetime has gone, or would reconnect anyway: its talk is
-		' closed and dropped, so the map keeps only the sources in use.
-		dim idle as new std.vector(of ipaddress)()
-		i = contextSet.begin()
-		while i <> contextSet.end()
-			if _time.ticksToMilliseconds(now.ticks) - (+i).second.blanktime() > (+i).second.livetime then
-				call (+i).second.resetConnection()
-				idle.push_back((+i).first)
+		' a source whose talk has not started a relay for longer than its livetime has gone, or would
+		' reconnect anyway: its talk is closed and dropped, so the map keeps only the sources in use.
+		' the sources' threads share the map, so it is scanned and changed under its lock, and a talk
+		' taken for a relay is marked as started there, before another source's scan can see it.
+		synclock contextSet
+			dim idle as new std.vector(of ipaddress)()
+			i = contextSet.begin()
+			while i <> contextSet.end()
+				if _time.ticksToMilliseconds(now.ticks) - (+i).second.startTime() > (+i).second.livetime then
+					call (+i).second.resetConnection()
+					idle.push_back((+i).first)
+				end if
+				i += 1
+			end while
+			for j as int64 = 0 to idle.size() - 1
+				contextSet.erase(idle(j))
+			next
+			i = contextSet.find(addr)
+			if i = contextSet.end() then
+				i = contextSet.insert(addr, new tcpTalk())
 			end if
-			i += 1
-		end while
-		for j as int64 = 0 to idle.size() - 1
-			contextSet.erase(idle(j))
-		next
-		i = contextSet.find(addr)
-		if i = contextSet.end() then
-			i = contextSet.insert(addr, new tcpTalk())
-		end if
+			with +i
+				.second._startTime = _time.ticksToMilliseconds(now.ticks)
+			end with
+		end synclock
 		with +i
 			.second.host = destaddress
 			.second.port = destport
