@@ -34,10 +34,10 @@ Public Module _escape
                             If (iter + 3) < s.Length AndAlso ishexdigit(s.Chars(iter + 3)) Then
                                 ' StrConv Narrow turns full-width digits into ASCII before
                                 ' parsing. Example: \x41 becomes Chr(65).
-                                ch = Chr(Convert.ToInt32(StrConv(strmid(s, iter + 2, 2), VbStrConv.Narrow, &H804), 16))
+                                ch = Chr(Convert.ToInt32(StrConv(strmid(s, iter + 2, 2), VbStrConv.Narrow, localeID.zh_cn), 16))
                                 len += 2
                             Else
-                                ch = Chr(Convert.ToInt32(StrConv(strmid(s, iter + 2, 1), VbStrConv.Narrow, &H804), 16))
+                                ch = Chr(Convert.ToInt32(StrConv(strmid(s, iter + 2, 1), VbStrConv.Narrow, localeID.zh_cn), 16))
                                 len += 1
                             End If
                         Else
@@ -51,14 +51,14 @@ Public Module _escape
                                 If (iter + 3) < s.Length AndAlso isdigit(s.Chars(iter + 3)) Then
                                     ' Up to three decimal digits are read. Example: \101 becomes
                                     ' Chr(101).
-                                    ch = Chr(Convert.ToInt32(StrConv(strmid(s, iter + 1, 3), VbStrConv.Narrow, &H804)))
+                                    ch = Chr(Convert.ToInt32(StrConv(strmid(s, iter + 1, 3), VbStrConv.Narrow, localeID.zh_cn)))
                                     len += 2
                                 Else
-                                    ch = Chr(Convert.ToInt32(StrConv(strmid(s, iter + 1, 2), VbStrConv.Narrow, &H804)))
+                                    ch = Chr(Convert.ToInt32(StrConv(strmid(s, iter + 1, 2), VbStrConv.Narrow, localeID.zh_cn)))
                                     len += 1
                                 End If
                             Else
-                                ch = Chr(Convert.ToInt32(StrConv(strmid(s, iter + 1, 1), VbStrConv.Narrow, &H804)))
+                                ch = Chr(Convert.ToInt32(StrConv(strmid(s, iter + 1, 1), VbStrConv.Narrow, localeID.zh_cn)))
                             End If
                         Else
                             len = 0

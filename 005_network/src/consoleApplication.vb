@@ -12,7 +12,7 @@ Public Module consoleApplication
     ''' Passing shellIOIdentify as infile or outfile swaps console input or output for a temporary
     ''' file named by a GUID. Failing steps are skipped, not raised.
     ''' </summary>
-    Public Function ShellEx(ByVal cmd As String, ByVal infile As String, ByVal outfile As String, Optional ByVal infileIdentify As String = "{{__INFILEID__}}", Optional ByVal outfileIdentify As String = "{{__OUTFILEID__}}", Optional ByVal shellIOIdentify As String = "/-", Optional ByVal style As AppWinStyle = AppWinStyle.MinimizedFocus, Optional ByVal wait As Boolean = False, Optional ByVal timeout As Integer = -1) As Integer
+    Public Function ShellEx(ByVal cmd As String, ByVal infile As String, ByVal outfile As String, Optional ByVal infileIdentify As String = ShellExDefault.infileIdentify, Optional ByVal outfileIdentify As String = ShellExDefault.outfileIdentify, Optional ByVal shellIOIdentify As String = consoleIOArgument, Optional ByVal style As AppWinStyle = AppWinStyle.MinimizedFocus, Optional ByVal wait As Boolean = False, Optional ByVal timeout As Integer = -1) As Integer
         'if infile or outfile is a identify, create a file
         On Error Resume Next 'goto does not work
         Dim realinfile As String = Nothing

@@ -1195,9 +1195,9 @@ Public Module stringUtils
 	''' <returns></returns>
 	''' <remarks></remarks>
 	Public Function charwidth(ByRef c As Char) As Byte
-		If english.___english___.isalpha(c) Then
+		If english.english.isalpha(c) Then
 			Return 1
-		ElseIf english.sbc.___english___.isalpha(c) Then
+		ElseIf english.sbc.sbc.isalpha(c) Then
 			Return 2
 		ElseIf CJKShare.CJKShare.isCJKHanzi(c) Then
 			Return 2

@@ -6,8 +6,8 @@ Public Module CJKShare
     ''' <summary>
     ''' Both bounds are inclusive.
     ''' </summary>
-    Public ReadOnly hanziUpbound As UInteger = Convert.ToUInt32("0x9FBB", 16)
-    Public ReadOnly hanziLowerbound As UInteger = Convert.ToUInt32("0x4E00", 16)
+    Public ReadOnly hanziUpbound As UInteger = &H9FBBUI
+    Public ReadOnly hanziLowerbound As UInteger = &H4E00UI
 
     Public Function isCJKHanzi(ByVal c As Char) As Boolean
         Dim index As UInteger = Convert.ToUInt32(c)

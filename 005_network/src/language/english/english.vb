@@ -1,5 +1,5 @@
 Namespace language.english
-    Public Module ___english___
+    Public Module english
         Public Const vowel As String = "aeiou"
         Public Const consonant As String = "bcdfghjklmnpqrstvwxyz"
 

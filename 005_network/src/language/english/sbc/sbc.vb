@@ -1,5 +1,5 @@
 Namespace language.english.sbc
-    Public Module ___english___
+    Public Module sbc
         ''' <summary>
         ''' Full-width letters keep ASCII order, so one offset maps each letter. Example: U+FF21
         ''' minus 0x41 gives 0xFEE0.
