@@ -53,13 +53,13 @@ Public Class vectorStringComparer
 			End If
 			If anchor < length Then
 				Select Case Char.ToLower(factor(anchor))
-					Case "n"c
+					Case sortMethodDefine.number
 						item.sortMethod = sortMethodDefine.number
 						anchor += 1L
-					Case "s"c
+					Case sortMethodDefine.string
 						item.sortMethod = sortMethodDefine.string
 						anchor += 1L
-					Case "u"c
+					Case sortMethodDefine.utf8
 						item.sortMethod = sortMethodDefine.utf8
 						anchor += 1L
 					' The unknown letter is not consumed, so it stays in the text handed to
