@@ -295,10 +295,10 @@ Public Class languageLibraryTest
         Public Sub New(ByVal box As ConsoleText)
             MyBase.New(box, 50)
         End Sub
-        Protected Overrides Function setforecolor(ByRef p0 As Integer) As Boolean
+        Protected Overrides Function setforecolor(ByRef argb As Integer) As Boolean
             Return False
         End Function
-        Protected Overrides Function setbackcolor(ByRef p0 As Integer) As Boolean
+        Protected Overrides Function setbackcolor(ByRef argb As Integer) As Boolean
             Return False
         End Function
         Protected Overrides Function setmaxlength(ByRef l As Integer) As Boolean

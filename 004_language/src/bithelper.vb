@@ -5,22 +5,22 @@ Public Module bithelper
   ''' Index 0 is the most significant bit, e.g. getbit(&amp;H80, 0) is True. Every index must be 0
   ''' to 7.
   ''' </summary>
-  Public ReadOnly jump1 As Byte() = {128, 64, 32, 16, 8, 4, 2, 1}
+  Public ReadOnly bitMasks As Byte() = {128, 64, 32, 16, 8, 4, 2, 1}
   ''' <summary>
   ''' These are the clearing masks, e.g. Not 128 = 127, which clears bit 0 and keeps the others.
   ''' </summary>
-  Public ReadOnly jump0 As Byte() = {Not jump1(0), Not jump1(1), Not jump1(2), Not jump1(3), Not jump1(4), Not jump1(5), Not jump1(6), Not jump1(7)}
+  Public ReadOnly clearMasks As Byte() = {Not bitMasks(0), Not bitMasks(1), Not bitMasks(2), Not bitMasks(3), Not bitMasks(4), Not bitMasks(5), Not bitMasks(6), Not bitMasks(7)}
   ''' <summary>
   ''' get specified bit from a 8bit byte
   ''' </summary>
   Public Function getbit(ByVal b As Byte, ByVal index As Byte) As Boolean
-    Return (b And jump1(index)) <> 0
+    Return (b And bitMasks(index)) <> 0
   End Function
   Public Sub setbit(ByRef b As Byte, ByVal index As Byte, ByVal value As Boolean)
     If value Then
-      b = b Or jump1(index)
+      b = b Or bitMasks(index)
     Else
-      b = b And jump0(index)
+      b = b And clearMasks(index)
     End If
   End Sub
 End Module

@@ -76,7 +76,7 @@ Public Module httpUtils
         Else
             request.Proxy = WebRequest.GetSystemWebProxy
         End If
-        request.UserAgent = "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.2; WOW64; SV1; InfoPath.2; .NET CLR 2.0.50727; MS-RTC LM 8; .NET CLR 3.0.04506.30)"
+        request.UserAgent = navigator.userAgent.ie6InWS2003
         response = request.GetResponse
         ' An error status leaves its response in the exception; it is closed to free its connection.
         Dim webError As WebException = convertor.convertor.cast(Of WebException)(Err.GetException(), False)

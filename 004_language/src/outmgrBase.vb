@@ -22,8 +22,8 @@ Public MustInherit Class outmgrBase(Of c As Control)
     ''' Each setter returns True to apply the value it writes to its argument; False leaves that
     ''' property alone. Colors are ARGB integers.
     ''' </summary>
-    Protected Friend MustOverride Function setforecolor(ByRef p0 As Integer) As Boolean
-    Protected Friend MustOverride Function setbackcolor(ByRef p0 As Integer) As Boolean
+    Protected Friend MustOverride Function setforecolor(ByRef argb As Integer) As Boolean
+    Protected Friend MustOverride Function setbackcolor(ByRef argb As Integer) As Boolean
     Protected Friend MustOverride Function setmaxlength(ByRef l As Integer) As Boolean
     Protected Friend MustOverride Function setfontfamily(ByRef s As String) As Boolean
     Protected Friend MustOverride Function setfontsize(ByRef l As Single) As Boolean

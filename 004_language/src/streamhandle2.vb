@@ -24,7 +24,7 @@ Public Module streamhandle2
                                      Optional ByVal length As Long = -1, _
                                      Optional ByVal retrytimes As Integer = -1, _
                                      Optional ByVal starttime As Long = -1, _
-                                     Optional ByVal holdtime As Long = &H7FFFFFFFFFFFFFFFL, _
+                                     Optional ByVal holdtime As Long = maxInt64, _
                                      Optional ByVal sleeptime As Long = -1) As Long
 
 ' Any exception from the stream is skipped and the loop goes on with the next statement; one from
@@ -60,7 +60,7 @@ On Error Resume Next
         s.ReadTimeout = CInt(holdtime)
         ' Example: retrytimes -1, holdtime 5000 and sleeptime 100 give 50 retries. With no
         ' sleeptime, 64 is used.
-        If retrytimes < 0 Then retrytimes = 64 '' set max retry times to 64 (2's base)
+        If retrytimes < 0 Then retrytimes = defaultRetryTimes
 
         Dim b(5120 - 1) As Byte
         Dim b0 As Int32     '' b0 is a stream byte, -1 means error, other value is a data byte (Byte)
@@ -122,7 +122,7 @@ On Error Resume Next
                                      Optional ByVal length As Long = -1, _
                                      Optional ByVal retrytimes As Integer = -1, _
                                      Optional ByVal starttime As Long = -1, _
-                                     Optional ByVal holdtime As Long = &H7FFFFFFFFFFFFFFFL, _
+                                     Optional ByVal holdtime As Long = maxInt64, _
                                      Optional ByVal sleeptime As Long = -1) As Long
 
         _debug.assert(o IsNot Nothing, "output stream is nothing.")
@@ -167,7 +167,7 @@ On Error Resume Next
                                     Optional ByVal length As Long = -1, _
                                     Optional ByVal retrytimes As Integer = -1, _
                                     Optional ByVal starttime As Long = -1, _
-                                    Optional ByVal holdtime As Long = &H7FFFFFFFFFFFFFFFL, _
+                                    Optional ByVal holdtime As Long = maxInt64, _
                                     Optional ByVal sleeptime As Long = -1) As Long
         Dim buff As bytes = Nothing
         readstream = readstream(s, buff, start, length, retrytimes, starttime, holdtime, sleeptime)
@@ -187,7 +187,7 @@ On Error Resume Next
                                 Optional ByVal length As Long = -1, _
                                 Optional ByVal retrytimes As Integer = -1, _
                                 Optional ByVal starttime As Long = -1, _
-                                Optional ByVal holdtime As Long = &H7FFFFFFFFFFFFFFFL, _
+                                Optional ByVal holdtime As Long = maxInt64, _
                                 Optional ByVal sleeptime As Long = -1) As Long
 
         Dim b As std.vector(Of Byte) = Nothing
@@ -210,7 +210,7 @@ On Error Resume Next
                                 ByVal destStart As Long, _
                                 ByVal length As Long, Optional ByVal retrytimes As Integer = -1, _
                                     Optional ByVal starttime As Long = -1, _
-                                    Optional ByVal holdtime As Long = &H7FFFFFFFFFFFFFFFL, _
+                                    Optional ByVal holdtime As Long = maxInt64, _
                                     Optional ByVal sleeptime As Long = -1) As Long
 
         _debug.assert(s IsNot Nothing, "input stream is nothing.")

@@ -15,9 +15,9 @@ Public Class timer2
     Private removequeue As setqueue(Of Guid) = Nothing
 
     Public Delegate Sub timer2Tick()
-    Public Delegate Sub timer2Tick2(ByVal tick As Int64)
-    Public Delegate Sub timer2Tick3(ByRef obj As Object)
-    Public Delegate Sub timer2Tick4(ByVal tick As Int64, ByRef obj As Object)
+    Public Delegate Sub timer2TickWithTime(ByVal tick As Int64)
+    Public Delegate Sub timer2TickWithObject(ByRef obj As Object)
+    Public Delegate Sub timer2TickWithTimeObject(ByVal tick As Int64, ByRef obj As Object)
 
     ''check thread are running, if unsafe, abort
     Public Sub [stop]()
@@ -32,9 +32,9 @@ Public Class timer2
 
     Private Class callType
         Public tick As timer2Tick = Nothing
-        Public tick3 As timer2Tick3 = Nothing
-        Public tick2 As timer2Tick2 = Nothing
-        Public tick4 As timer2Tick4 = Nothing
+        Public tickWithObject As timer2TickWithObject = Nothing
+        Public tickWithTime As timer2TickWithTime = Nothing
+        Public tickWithTimeObject As timer2TickWithTimeObject = Nothing
         Public obj As Object = Nothing
 
         Public interval As UInt64 = 0
@@ -89,9 +89,9 @@ Public Class timer2
 
         Select Case tickIndex
             Case 1 : [call].tick = CType(tickfunc, timer2Tick)
-            Case 2 : [call].tick2 = CType(tickfunc, timer2Tick2)
-            Case 3 : [call].tick3 = CType(tickfunc, timer2Tick3)
-            Case 4 : [call].tick4 = CType(tickfunc, timer2Tick4)
+            Case 2 : [call].tickWithTime = CType(tickfunc, timer2TickWithTime)
+            Case 3 : [call].tickWithObject = CType(tickfunc, timer2TickWithObject)
+            Case 4 : [call].tickWithTimeObject = CType(tickfunc, timer2TickWithTimeObject)
             Case Else : _debug.assert(False, "should not have other tick index.")
         End Select
 
@@ -105,18 +105,18 @@ Public Class timer2
         Return addcall(tickfunc, interval, obj, 1)
     End Function
 
-    Public Function addcall(ByVal tickfunc As timer2Tick2, ByVal interval As UInt64) As Guid
+    Public Function addcall(ByVal tickfunc As timer2TickWithTime, ByVal interval As UInt64) As Guid
         Dim obj As Object = Nothing
         Return addcall(tickfunc, interval, obj, 2)
     End Function
 
 
-    Public Function addcall(ByVal tickfunc As timer2Tick3, ByVal interval As UInt64, ByRef obj As Object) As Guid
+    Public Function addcall(ByVal tickfunc As timer2TickWithObject, ByVal interval As UInt64, ByRef obj As Object) As Guid
         Return addcall(tickfunc, interval, obj, 3)
     End Function
 
 
-    Public Function addcall(ByVal tickfunc As timer2Tick4, ByVal interval As UInt64, ByRef obj As Object) As Guid
+    Public Function addcall(ByVal tickfunc As timer2TickWithTimeObject, ByVal interval As UInt64, ByRef obj As Object) As Guid
         Return addcall(tickfunc, interval, obj, 4)
     End Function
 
@@ -175,7 +175,7 @@ Public Class timer2
             ' defaultSleepTime.
             ms = interval - (_time.ticksToMilliseconds(Now.Ticks()) - ms)
 
-            sleep(CInt(ifoper(Of Long)(ms >= 0 AndAlso ms <= &H7FFFFFFF, ms, defaultSleepTime)))
+            sleep(CInt(ifoper(Of Long)(ms >= 0 AndAlso ms <= maxInt32, ms, defaultSleepTime)))
         End While
     End Sub
 
@@ -185,12 +185,12 @@ Public Class timer2
         If (callms - c.lastcall) >= c.interval Then
             If c.tick IsNot Nothing Then
                 c.tick()
-            ElseIf c.tick3 IsNot Nothing Then
-                c.tick3(c.obj)
-            ElseIf c.tick2 IsNot Nothing Then
-                c.tick2(callms)
-            ElseIf c.tick4 IsNot Nothing Then
-                c.tick4(callms, c.obj)
+            ElseIf c.tickWithObject IsNot Nothing Then
+                c.tickWithObject(c.obj)
+            ElseIf c.tickWithTime IsNot Nothing Then
+                c.tickWithTime(callms)
+            ElseIf c.tickWithTimeObject IsNot Nothing Then
+                c.tickWithTimeObject(callms, c.obj)
             Else
                 _debug.assert(False, "should not have a call with no invoke available.")
             End If

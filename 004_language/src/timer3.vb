@@ -26,21 +26,21 @@ Public Module timer3
         Return addcall(tickfunc, interval, m)
     End Function
 
-    Public Function addcall(ByVal tickfunc As timer2.timer2Tick2, ByVal interval As ULong) As Guid
+    Public Function addcall(ByVal tickfunc As timer2.timer2TickWithTime, ByVal interval As ULong) As Guid
         Dim m As Int64
 
         m = rnd(0, threadCount, True, False)
         Return addcall(tickfunc, interval, m)
     End Function
 
-    Public Function addcall(ByVal tickfunc As timer2.timer2Tick3, ByVal interval As ULong, ByRef obj As Object) As Guid
+    Public Function addcall(ByVal tickfunc As timer2.timer2TickWithObject, ByVal interval As ULong, ByRef obj As Object) As Guid
         Dim m As Int64
 
         m = rnd(0, threadCount, True, False)
         Return addcall(tickfunc, interval, obj, m)
     End Function
 
-    Public Function addcall(ByVal tickfunc As timer2.timer2Tick4, ByVal interval As ULong, ByRef obj As Object) As Guid
+    Public Function addcall(ByVal tickfunc As timer2.timer2TickWithTimeObject, ByVal interval As ULong, ByRef obj As Object) As Guid
         Dim m As Int64
 
         m = rnd(0, threadCount, True, False)
@@ -56,7 +56,7 @@ Public Module timer3
         Return timers(index).addcall(tickfunc, interval)
     End Function
 
-    Public Function addcall(ByVal tickfunc As timer2.timer2Tick2, ByVal interval As ULong, ByVal index As Int64) As Guid
+    Public Function addcall(ByVal tickfunc As timer2.timer2TickWithTime, ByVal interval As ULong, ByVal index As Int64) As Guid
         If index < 0 OrElse index >= threadCount Then
             Return Guid.Empty
         End If
@@ -64,7 +64,7 @@ Public Module timer3
         Return timers(index).addcall(tickfunc, interval)
     End Function
 
-    Public Function addcall(ByVal tickfunc As timer2.timer2Tick3, ByVal interval As ULong, ByRef obj As Object, ByVal index As Int64) As Guid
+    Public Function addcall(ByVal tickfunc As timer2.timer2TickWithObject, ByVal interval As ULong, ByRef obj As Object, ByVal index As Int64) As Guid
         If index < 0 OrElse index >= threadCount Then
             Return Guid.Empty
         End If
@@ -72,7 +72,7 @@ Public Module timer3
         Return timers(index).addcall(tickfunc, interval, obj)
     End Function
 
-    Public Function addcall(ByVal tickfunc As timer2.timer2Tick4, ByVal interval As ULong, ByRef obj As Object, ByVal index As Int64) As Guid
+    Public Function addcall(ByVal tickfunc As timer2.timer2TickWithTimeObject, ByVal interval As ULong, ByRef obj As Object, ByVal index As Int64) As Guid
         If index < 0 OrElse index >= threadCount Then
             Return Guid.Empty
         End If

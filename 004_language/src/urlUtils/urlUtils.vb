@@ -1,7 +1,7 @@
 Namespace urlUtils
 Public Module urlUtils
-    Public ReadOnly httpAddressHeaderLen As Integer = CInt(strlen("http://"))
-    Public ReadOnly httpsAddressHeaderLen As Integer = CInt(strlen("https://"))
+    Public ReadOnly httpAddressHeaderLen As Integer = CInt(strlen(httpAddressHeader))
+    Public ReadOnly httpsAddressHeaderLen As Integer = CInt(strlen(httpsAddressHeader))
     Public Const allseperator As String = ":./@?&"
     Public Const parentPathMark As String = ".."
     Public ReadOnly parentPathMarkLen As Integer = CInt(strlen(parentPathMark))
