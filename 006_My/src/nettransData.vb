@@ -278,13 +278,13 @@ Public Class nettransData
         Dim ret As String = Nothing
         Dim fieldNow As bytes = Nothing
         Dim index As Int64
-        Dim typeMode As String = Nothing
-        Dim halfBuff As Int64
+        Dim fieldText As String = Nothing
+        Dim fieldRange As Int64
         ' With 0 or 1 field, the whole displayRange goes to that field.
         If Me._field.size < 2 Then
-            halfBuff = displayRange
+            fieldRange = displayRange
         Else
-            halfBuff = displayRange \ Me._field.size
+            fieldRange = displayRange \ Me._field.size
         End If
 
         ret = "{fieldCount}" & _field.size.ToString
@@ -296,16 +296,16 @@ Public Class nettransData
                 fieldNow = New bytes()
             End If
             If fieldNow.data Is Nothing Then
-                typeMode = Nothing
+                fieldText = Nothing
             Else
-                _escape.convertString(System.Text.Encoding.UTF8.GetString(fieldNow.data, 0, base.min(fieldNow.size, halfBuff)), typeMode)
+                _escape.convertString(System.Text.Encoding.UTF8.GetString(fieldNow.data, 0, base.min(fieldNow.size, fieldRange)), fieldText)
             End If
 
             ret &= "."
             ret &= "."
             ret &= "."
             ret &= "|"
-            ret &= "{" & fieldNow.size.ToString & "}" & typeMode
+            ret &= "{" & fieldNow.size.ToString & "}" & fieldText
         Next
         Return ret
     End Function

@@ -57,7 +57,7 @@ Public Class tcpServer
         '<summary>
         '   call client.receive() if any available, otherwise, return false.
         '</summary>
-        Protected Friend Function __receive(Optional ByVal needOvertimeInfo As Boolean = True) As Boolean
+        Protected Friend Function receiveAvailable(Optional ByVal needOvertimeInfo As Boolean = True) As Boolean
             ' Returns False when the client is closed or has no bytes available, so the polling
             ' loop never blocks on a read.
             If tcpTransBase.clientClosed(_client) Then
@@ -77,8 +77,6 @@ Public Class tcpServer
         ''<returns>return true on succeed<br/>
         ''          return false on failed.</returns>
         Public Function [return](ByVal data As nettransData) As Boolean
-            [return] = True
-
             If tcpTransBase.send(_client, data, _caller.holdtime) Then
                 Return True
             Else
@@ -156,7 +154,7 @@ Public Class tcpServer
 
         'if there is buffer to read, read into receiveData
         'else return false
-        If handle.__receive(False) Then
+        If handle.receiveAvailable(False) Then
             ' Refreshed on every received message, which restarts the idle clock.
             handle._blanktime = _time.ticksToMilliseconds(Now.Ticks)
             ' receiveEx is raised before receive for every message, with firstConnect True only
@@ -199,9 +197,8 @@ Public Class tcpServer
     End Sub
 
     Protected Friend Overridable Sub starthandle(ByVal handle As talkHandle)
-        Dim thd As Thread = Nothing
         ' Each connection gets its own thread.
-        thd = startThread(AddressOf starthandleImpl, handle)
+        startThread(AddressOf starthandleImpl, handle)
     End Sub
 
     ''' <summary>
