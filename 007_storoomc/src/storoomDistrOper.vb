@@ -34,7 +34,7 @@ Public Class storoomDistrOper
     ''' <summary>
     ''' This is the default holdtime used when distrOperation is given -1.
     ''' </summary>
-    Public distributeOperationHoldtime As Int64 = 24000
+    Public distributeOperationHoldtime As Int64 = defaultHoldTime
 
     ' return true if slice healthstatus changed to health.
     Protected Friend Delegate Function sliceHealthStatusChangeDelegate(ByRef slice As storageInterface) As Boolean

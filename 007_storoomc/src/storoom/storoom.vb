@@ -43,7 +43,7 @@ Namespace storoom
         Public Function list(ByRef l As std.vector(Of String)) As Boolean
 
             _debug.assert(Not getstoroom Is Nothing, "should set getstoroom delegate before any storoom operations.")
-            'vb.get talk
+            'get talk
             Dim talkid As Long, talk As tcpTalk = Nothing
             ' The talk is taken before the lookup, so a failed lookup still has to release it.
             If Not talkpool.getfree(talkid, talk) Then
@@ -78,7 +78,7 @@ Namespace storoom
         Public Function read(ByRef key As String, ByRef buff As bytes) As Boolean
 
             _debug.assert(Not getstoroom Is Nothing, "should set getstoroom delegate before any storoom operations.")
-            'vb.get talk
+            'get talk
             Dim talkid As Long, talk As tcpTalk = Nothing
             If Not talkpool.getfree(talkid, talk) Then
                 raiseError("cannot get free tcpTalk instance from talkpool, ignore request.")
@@ -109,7 +109,7 @@ Namespace storoom
         Public Function write(ByRef key As String, ByRef buff As bytes) As Boolean
 
             _debug.assert(Not getstoroom Is Nothing, "should set getstoroom delegate before any storoom operations.")
-            'vb.get talk
+            'get talk
             Dim talkid As Long, talk As tcpTalk = Nothing
             If Not talkpool.getfree(talkid, talk) Then
                 raiseError("cannot get free tcpTalk instance from talkpool, ignore request.")
@@ -137,7 +137,7 @@ Namespace storoom
         Public Function modify(ByRef key As String, ByRef buff As bytes) As Boolean
 
             _debug.assert(Not getstoroom Is Nothing, "should set getstoroom delegate before any storoom operations.")
-            'vb.get talk
+            'get talk
             Dim talkid As Long, talk As tcpTalk = Nothing
             If Not talkpool.getfree(talkid, talk) Then
                 raiseError("cannot get free tcpTalk instance from talkpool, ignore request.")
@@ -168,7 +168,7 @@ Namespace storoom
         Public Function seek(ByRef key As String) As Boolean
 
             _debug.assert(Not getstoroom Is Nothing, "should set getstoroom delegate before any storoom operations.")
-            'vb.get talk
+            'get talk
             Dim talkid As Long, talk As tcpTalk = Nothing
             If Not talkpool.getfree(talkid, talk) Then
                 raiseError("cannot get free tcpTalk instance from talkpool, ignore request.")
