@@ -18,15 +18,15 @@ Public Module common
         slicesmgr.slices = New vector(Of storageInterface)
         Dim i As Integer
         Dim hosts As String = Nothing
-        hosts = config.parameter(Of String)("storoom", "machinelist", "localhost")
+        hosts = config.parameter(Of String)(configNaming.storoom.name, configNaming.storoom.machinelist, configNaming.storoom.defaultValue.machinelist)
         Dim hostlist As vector(Of String) = Nothing
         strsepar(hosts, ",", hostlist, True)
         For i = 0 To hostlist.size() - 1
             Dim address As String = Nothing
             Dim portnumber As Integer
             Dim j As Integer
-            address = config.parameter(Of String)("storoom", "machineaddress_" + hostlist.at(i), "localhost")
-            portnumber = config.parameter(Of Integer)("storoom", "machineport_" + hostlist.at(i), 42331)
+            address = config.parameter(Of String)(configNaming.storoom.name, configNaming.storoom.machineaddress + hostlist.at(i), configNaming.storoom.defaultValue.machineaddress)
+            portnumber = config.parameter(Of Integer)(configNaming.storoom.name, configNaming.storoom.machineport + hostlist.at(i), configNaming.storoom.defaultValue.machineport)
             ' The search stops early only on an existing node with the same address and port.
             ' On an empty list the loop never runs and j stays 0.
             For j = 0 To slicesmgr.slices.size() - 1
@@ -42,17 +42,17 @@ Public Module common
                 raiseError("found a duplicate machine in machinelist, address " + address + ", port " + Convert.ToString(portnumber), errorType.critical, ChrW(0), False, 0)
             Else
                 Dim node As New stornode(address, portnumber)
-                node.maxTalkCount = config.parameter(Of Integer)("storoom", "machinetalkcount_" + hostlist.at(i), 64)
+                node.maxTalkCount = config.parameter(Of Integer)(configNaming.storoom.name, configNaming.storoom.machineTalkCount + hostlist.at(i), configNaming.storoom.defaultValue.machineTalkCount)
                 ' Hold and live times come from shared keys, so every node gets the same
                 ' values.
-                node.holdTime = config.parameter(Of Long)("storoom", "talkHoldtime", 60000)
-                node.liveTime = config.parameter(Of Long)("storoom", "talkLivetime", 4800000)
+                node.holdTime = config.parameter(Of Long)(configNaming.storoom.name, configNaming.storoom.talkHoldtime, configNaming.storoom.defaultValue.talkHoldtime)
+                node.liveTime = config.parameter(Of Long)(configNaming.storoom.name, configNaming.storoom.talkLivetime, configNaming.storoom.defaultValue.talkLivetime)
                 assert(slicesmgr.slices.push_back(node), "slices.push_back(node) returns false.")
             End If
         Next
 
-        slicesmgr.enablecache = config.parameter(Of Boolean)("storoom", "enablecache", True)
-        slicesmgr.distributeOperationHoldtime = config.parameter(Of Long)("storoom", "distributeOperationHoldtime", 56000)
+        slicesmgr.enablecache = config.parameter(Of Boolean)(configNaming.storoom.name, configNaming.storoom.enablecache, configNaming.storoom.defaultValue.enablecache)
+        slicesmgr.distributeOperationHoldtime = config.parameter(Of Long)(configNaming.storoom.name, configNaming.storoom.distributeOperationHoldtime, configNaming.storoom.defaultValue.distributeOperationHoldtime)
         raiseError("finish nodesStart, done initial all the slices.", errorType.information, ChrW(0), False, 0)
     End Sub
     ''' <summary>

@@ -132,7 +132,7 @@ Public Partial Class nodes_fixpoint
         common.nodesStart(Me)
         listmap = New map(Of String, vector(Of storageInterface))
         listImpl()
-        If config.parameter(Of Boolean)("storoom", "reimportListAfterHealth", True) Then
+        If config.parameter(Of Boolean)(configNaming.storoom.name, configNaming.storoom.reimportListAfterHealth, configNaming.storoom.defaultValue.reimportListAfterHealth) Then
             sliceHealthHandle = AddressOf sliceHealth
         End If
         MyBase.start()

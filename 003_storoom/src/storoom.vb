@@ -287,11 +287,11 @@ Public Module storoom
         shutdown()
       Else
         Dim seektype As String = Nothing
-        seektype = config.parameter("storoom", "seektype", "broadcast")
+        seektype = config.parameter(configNaming.storoom.name, configNaming.storoom.seektype, configNaming.storoom.defaultValue.seektype)
         ' Only "fixpoint" selects nodes_fixpoint. Any other value, including the default
         ' "broadcast", selects nodes_broadcast. A manager of the other kind is closed and dropped
         ' first, while one of the same kind is kept and started again.
-        If strsame(seektype, "fixpoint") Then
+        If strsame(seektype, configNaming.storoom.seektypeDefinition.seektype.fixpoint) Then
           If TypeOf slicemgr Is nodes_broadcast Then
             If Not DirectCast(slicemgr, nodes_broadcast).close() Then
               _errorHandle.raiseError("cannot close slicemgr{nodes_broadcast}.", errorHandle.errorType.litWarning)

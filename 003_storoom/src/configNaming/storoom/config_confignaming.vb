@@ -34,9 +34,8 @@ End Namespace
 
 Namespace configNaming.storoom.defaultValue
     ''' <summary>
-    ''' These defaults must match the literal fallbacks passed to config.parameter. The listening
-    ''' port 42332 differs from the default machine port 42331, so the coordinator and one local
-    ''' storage machine do not clash.
+    ''' The fallbacks passed to config.parameter. The listening port 42332 differs from the
+    ''' default machine port 42331, so the coordinator and one local storage machine do not clash.
     ''' </summary>
     Public Module defaultValue
         Public Const port as Integer = 42332
