@@ -130,12 +130,12 @@ Public Module _errorHandle
             ' A log file is opened only when none is open and autologfile is set.
             If Not (fileStream Is Nothing) OrElse Not autologfile Then
             Else
-                initial(defaultLogFilename(), ".errorHandle.log")
+                initial(defaultLogFilename(), errorHandle.errorHandle.fileNameSuffix)
             End If
             If Not (fileStream Is Nothing) Then
                 ' A stream that can no longer write is replaced with a .critical.log file.
                 If Not fileStream.CanWrite() Then
-                    initial(defaultLogFilename(), ".critical.log")
+                    initial(defaultLogFilename(), criticalFilenameSuffix)
                 End If
                 If fileStream.CanWrite() Then
                     ret = encoding.encoding.utf8.GetBytes(errmsg)

@@ -111,7 +111,7 @@ Public Module consoleApplication
     ''' </summary>
     Public Sub startmainBase()
         consoleCancelKeyHandle.registerConsoleExtHandle(Nothing)
-        errorHandle.errorHandle.initial(defaultLogFilename(), ".errorHandle.log")
+        errorHandle.errorHandle.initial(defaultLogFilename(), errorHandle.errorHandle.fileNameSuffix)
         If isdebugmode() = False Then
             unhandledException.registerUnhandledException(unhandledExceptionHandler)
         End If
