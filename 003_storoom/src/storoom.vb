@@ -372,7 +372,7 @@ Public Module storoom
   End Sub
   Public Sub main(ByVal args As String())
     ' Initialized first so the raiseError calls below have a log to write to.
-    errorHandle.errorHandle.initial(_errorHandle.defaultLogFilename(), ".errorHandle.log")
+    errorHandle.errorHandle.initial(_errorHandle.defaultLogFilename(), errorHandle.errorHandle.fileNameSuffix)
     If args.Length > 0 Then
       configfile = args(0)
       _errorHandle.raiseError("use argument0 " & configfile & " as config file, instead of default config file", errorHandle.errorType.litInfo)
