@@ -14,7 +14,7 @@ Public Class nodeserver
     Public Sub New()
         slices = stornode.slicemgr
         server.maxConnCount = config.parameter(Of Integer)("stornode", "connectionCount", 512)
-        server.holdtime = config.parameter(Of Long)("stornode", "talkHoldtime", 60000)
-        server.livetime = config.parameter(Of Long)("stornode", "talkLivetime", 4800000)
+        server.holdtime = config.parameter(Of Long)("stornode", "talkHoldtime", talkTime.room2node.holdtime)
+        server.livetime = config.parameter(Of Long)("stornode", "talkLivetime", talkTime.room2node.livetime)
     End Sub
 End Class

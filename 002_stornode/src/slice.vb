@@ -675,20 +675,20 @@ failed:
     Dim a As atom = Nothing
     a = (+i).second
 
-    Dim end1 As ULong = CULng(a.valuestart + a.valuelength)
+    Dim valueEnd As ULong = CULng(a.valuestart + a.valuelength)
     ' Counts the whole record, header plus value. For example, keystart 50, valuestart 61 and
-    ' valuelength 20 give end1 81 and size 31.
+    ' valuelength 20 give valueEnd 81 and size 31.
     Dim size As ULong = CULng(a.valuelength + a.valuestart - a.keystart)
 
     Dim r As Boolean
     
-    If stream.Length > end1 Then
+    If stream.Length > valueEnd Then
 
-      Dim movecount As ULong = CULng(stream.Length - end1)
+      Dim movecount As ULong = CULng(stream.Length - valueEnd)
        
       ' Moves everything after this record back onto its keystart, overwriting the deleted header
       ' and value.
-      If movecount <> streammove(stream, CLng(end1), CLng(a.keystart), movecount, -1, -1, Long.MaxValue, -1) Then
+      If movecount <> streammove(stream, CLng(valueEnd), CLng(a.keystart), movecount, -1, -1, Long.MaxValue, -1) Then
 
         raiseError("cannot move enough data from stream " & filename & ", invalid slice file.", errorHandle.errorType.exclamation, Nothing, False, 0)
       
@@ -699,7 +699,7 @@ failed:
         '内存中修改
         Dim x As map(Of String, atom).iterator =  Nothing
         ' keystart is copied out here because the loop reuses a for each record it visits.
-        Dim thekey As ULong = a.keystart
+        Dim deletedKeystart As ULong = a.keystart
         x = atoms.begin
 
         While x <> atoms.end
@@ -707,7 +707,7 @@ failed:
           a = (+x).second
           ' Records after the deleted one shift back by the full record size. Records before it
           ' stay put.
-          If a.keystart > thekey Then
+          If a.keystart > deletedKeystart Then
             a.keystart -= size
             a.valuestart -= size
           End If
@@ -722,7 +722,7 @@ failed:
 
     Else
 
-      If stream.length < end1 Then
+      If stream.length < valueEnd Then
 
         raiseError("cannot get enough data from slice " & filename & ", invalid slice file", errorHandle.errorType.exclamation, Nothing, False, 0)
       

@@ -98,7 +98,7 @@ Module stornode
   End Sub
 
   Public Sub main(ByVal args As String())
-    errorHandle.errorHandle.initial(defaultLogFilename, ".errorHandle.log")
+    errorHandle.errorHandle.initial(defaultLogFilename, errorHandle.errorHandle.fileNameSuffix)
 
     If args.Length > 0 Then
       configfile = args(0)
