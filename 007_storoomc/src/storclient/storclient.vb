@@ -11,13 +11,13 @@ Namespace storclient
 Public Module storclient
 #Region "public const"
 ''' <summary>
-''' 4 * 60 * 1000 = 240000. initialTalk copies it unchanged into tcpTalk.holdtime.
+''' 240000, as for a client's talk to a room. initialTalk copies it unchanged into tcpTalk.holdtime.
 ''' </summary>
-Public Const defaultHoldTime As Long = 4 * 60 * 1000
+Public Const defaultHoldTime As Long = talkTime.client2room.holdtime
 ''' <summary>
-''' 4 * 60 * 1000 = 240000. initialTalk copies it unchanged into tcpTalk.livetime.
+''' 240000, as for a client's talk to a room. initialTalk copies it unchanged into tcpTalk.livetime.
 ''' </summary>
-Public Const defaultLiveTime As Long = 4 * 60 * 1000
+Public Const defaultLiveTime As Long = talkTime.client2room.livetime
 #End Region
 
 #Region "public static function"
