@@ -19,12 +19,7 @@ Public Module _time
 	''' <returns>tick count.</returns>
 	''' <remarks></remarks>
 	Public Function millisecondsToTicks(ByVal ms As Integer) As Long
-		Dim ret As Long
-
-		ret = ms
-		ret = ret * TimeSpan.TicksPerMillisecond
-
-		Return ret
+		Return ms * TimeSpan.TicksPerMillisecond
 	End Function
 
 	''' <summary>

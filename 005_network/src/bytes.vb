@@ -28,8 +28,6 @@ Public Class bytes
     ''' Copies through the bytes copy constructor so the clone stays a bytes.
     ''' </summary>
     Protected Friend Overrides Function CloneImpl() As Object
-        Dim result As bytes = Nothing
-        result = New bytes(Me)
-        Return result
+        Return New bytes(Me)
     End Function
 End Class

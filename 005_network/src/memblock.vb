@@ -140,10 +140,8 @@ Public Class memblock(Of valueT As iComparable)
     End Property
 
     Protected Friend Overridable Function CloneImpl() As Object
-        Dim newimp As memblock(Of valueT) = Nothing
         ' The copy constructor gives a new array, but elements are copied as they are, not cloned.
-        newimp = New memblock(Of valueT)(Me)
-        Return newimp
+        Return New memblock(Of valueT)(Me)
     End Function
 
     Public Function Clone() As Object Implements ICloneable.Clone

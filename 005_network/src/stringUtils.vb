@@ -151,7 +151,7 @@ Public Module stringUtils
 	''' <returns></returns>
 	''' <remarks></remarks>
 	Function kickLeftBlank(ByRef str As String) As Boolean
-		Return kickLeft(str, " " & vbTab & vbVerticalTab & vbFormFeed & ChrW(&H3000) & vbLf & vbCr)
+		Return kickLeft(str, spaceChars)
 	End Function
 
 	''' <summary>
@@ -161,7 +161,7 @@ Public Module stringUtils
 	''' <returns></returns>
 	''' <remarks></remarks>
 	Function kickRightBlank(ByRef str As String) As Boolean
-		Return kickRight(str, " " & vbTab & vbVerticalTab & vbFormFeed & ChrW(&H3000) & vbLf & vbCr)
+		Return kickRight(str, spaceChars)
 	End Function
 
 	''' <summary>
@@ -197,7 +197,7 @@ Public Module stringUtils
 	''' <returns></returns>
 	''' <remarks></remarks>
 	Public Function ismark(ByVal c As Char) As Boolean
-		Return "`~!@#$%^&*-_=+\|;':"",./?｀～！·＃￥％……—＊、｜；‘’：""，。／？（｛［《＜〔〈【({[<）｝］》＞〕〉】)}]>".IndexOf(c) <> -1
+		Return marks.IndexOf(c) <> -1
 	End Function
 
 	''' <summary>
@@ -207,7 +207,7 @@ Public Module stringUtils
 	''' <returns></returns>
 	''' <remarks></remarks>
 	Public Function isnewline(ByVal c As Char) As Boolean
-		Return (vbLf & vbCr).IndexOf(c) <> -1				' also can use c = CR or c = LF.
+		Return newlineChars.IndexOf(c) <> -1				' also can use c = CR or c = LF.
 	End Function
 
 	''' <summary>
@@ -218,7 +218,7 @@ Public Module stringUtils
 	''' <returns></returns>
 	''' <remarks></remarks>
 	Public Function isspace(ByVal c As Char) As Boolean
-		Return (" " & vbTab & vbVerticalTab & vbFormFeed & ChrW(&H3000) & vbLf & vbCr).IndexOf(c) <> -1
+		Return spaceChars.IndexOf(c) <> -1
 	End Function
 
 	''' <summary>
@@ -248,7 +248,7 @@ Public Module stringUtils
 	''' <returns></returns>
 	''' <remarks></remarks>
 	Public Function isleftbracket(ByVal c As Char) As Boolean
-		Return "（｛［《＜〔〈【({[<".IndexOf(c) <> -1
+		Return leftBrackets.IndexOf(c) <> -1
 	End Function
 
 	''' <summary>
@@ -258,7 +258,7 @@ Public Module stringUtils
 	''' <returns></returns>
 	''' <remarks></remarks>
 	Public Function isrightbracket(ByVal c As Char) As Boolean
-		Return "）｝］》＞〕〉】)}]>".IndexOf(c) <> -1
+		Return rightBrackets.IndexOf(c) <> -1
 	End Function
 
 	''' <summary>
@@ -278,7 +278,7 @@ Public Module stringUtils
 	''' <returns></returns>
 	''' <remarks></remarks>
 	Public Function isdigit(ByVal c As Char) As Boolean
-		Return "0123456789０１２３４５６７８９".IndexOf(c) <> -1
+		Return digits.IndexOf(c) <> -1
 	End Function
 
 	''' <summary>
@@ -288,7 +288,7 @@ Public Module stringUtils
 	''' <returns></returns>
 	''' <remarks></remarks>
 	Public Function ishexdigit(ByVal c As Char) As Boolean
-		Return "0123456789０１２３４５６７８９abcdefABCDEFａｂｃｄｅｆＡＢＣＤＥＦ".IndexOf(c) <> -1
+		Return hexdigits.IndexOf(c) <> -1
 	End Function
 #End Region
 
@@ -1039,7 +1039,6 @@ Public Module stringUtils
 		tolen = CInt(strlen([to]))
 		fromlen = CInt(strlen(from))
 
-		idx = 0
 		idx = s.IndexOf(from)
 		Do While idx <> -1
 			s = strleft(s, idx) + [to] + strmid(s, idx + fromlen)
@@ -1286,9 +1285,6 @@ Public Module stringUtils
 
 		Do While linecount > 0 AndAlso len > 0
 			nl = s.LastIndexOf(ControlChars.Lf, len - 1)
-			If nl = -1 Then
-				nl = -1
-			End If
 
 			l = stringwidth(s, nl + 1, len)
 			If l = 0 Then
