@@ -9,9 +9,7 @@ Partial Public MustInherit Class xtree(Of keyType As IComparable)
 		''' wires the children and their fathers.
 		''' </summary>
 		Public Function Clone() As Object Implements System.ICloneable.Clone
-			Dim r As node = Nothing
-			r = New node(Key)
-			Return r
+			Return New node(Key)
 		End Function
 
 		Public Function copy(ByVal that As keyType) As Boolean
