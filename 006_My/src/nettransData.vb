@@ -311,9 +311,7 @@ Public Class nettransData
     End Function
 
     Public Function Clone() As Object Implements System.ICloneable.Clone
-        Dim ret As nettransData = Nothing
-        ret = New nettransData(Me)
-        Return ret
+        Return New nettransData(Me)
     End Function
 
     Public Shared Sub unittest()
