@@ -33,11 +33,9 @@ Public Class configMonitor
 
     <PermissionSetAttribute(SecurityAction.Demand, Name:="FullTrust")> _
     Public Overrides Function open(ByVal filename As String) As Boolean
-        Const errmsg As String = "cannnot open config file"
         ' MyBase.open calls close() first, which here disposes the old watcher, so every open,
         ' including a reload, builds a new watcher.
         If MyBase.open(filename) Then
-            configfile = filename
             If Not IO.Path.IsPathRooted(filename) Then
                 configfile = IO.Path.Combine(Environment.CurrentDirectory, filename)
             Else

@@ -15,15 +15,15 @@ Public Class ConsoleText
 
     End Sub
 
-    Protected Friend Shared n2nr As New std.vector(Of std.pair(Of String, String))
+    Protected Friend Shared newlineReplacements As New std.vector(Of std.pair(Of String, String))
 
     Shared Sub New()
         ' Applied in this order, a full newline and then a bare LF become NUL, and every NUL then
         ' becomes the newline, so all line endings take one form; NUL characters already in the
         ' text also turn into newlines.
-        n2nr.push_back(std.pair.make_pair(Of String, String)(newline.newline.incode(), System.Convert.ToString(ControlChars.NullChar)))
-        n2nr.push_back(std.pair.make_pair(Of String, String)(System.Convert.ToString(ControlChars.Lf), System.Convert.ToString(ControlChars.NullChar)))
-        n2nr.push_back(std.pair.make_pair(Of String, String)(System.Convert.ToString(ControlChars.NullChar), newline.newline.incode()))
+        newlineReplacements.push_back(std.pair.make_pair(Of String, String)(newline.newline.incode(), System.Convert.ToString(ControlChars.NullChar)))
+        newlineReplacements.push_back(std.pair.make_pair(Of String, String)(System.Convert.ToString(ControlChars.Lf), System.Convert.ToString(ControlChars.NullChar)))
+        newlineReplacements.push_back(std.pair.make_pair(Of String, String)(System.Convert.ToString(ControlChars.NullChar), newline.newline.incode()))
     End Sub
 
     Public Overrides Property Text() As String
@@ -32,7 +32,7 @@ Public Class ConsoleText
         End Get
         Set(ByVal Value As String)
             If Not isemptystring(Value) Then
-                strrplc2(Value, n2nr, True)
+                strrplc2(Value, newlineReplacements, True)
                 Dim newline_ As String = newline.newline.incode()
                 ' A CR not followed by LF acts like a console carriage return, so the text after
                 ' it overwrites the start of its line. A CR as the last character is left in
