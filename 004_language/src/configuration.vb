@@ -164,7 +164,6 @@ Public Class configuration
         Dim it As map(Of String, vector(Of String)).iterator = Nothing
         Dim item As vector(Of String) = Nothing
         first = Nothing
-        it = Nothing
         it = config.find(name)
         If it <> config.end Then
             item = (+it).second

@@ -140,14 +140,13 @@ Public MustInherit Class procContextBase
         ' values replace it.
         If (getallenvs(_envs)) Then
 
-            Dim concurrent As Boolean = True
-            concurrent = Convert.ToBoolean(_envs.data("inherit_env"))
+            Dim concurrent As Boolean = Convert.ToBoolean(_envs.data(defenvname.inheritenv))
 
             procEnvHandle.setenvs(_proc, _envs, Not concurrent)
         End If
 
         'set cmd.
-        cp_name = _envs.data("cmd_prefix")
+        cp_name = _envs.data(defenvname.cmdprefix)
         If Not isemptystring(cp_name) Then
             _proc.StartInfo.FileName = cp_name
             _proc.StartInfo.Arguments = cmd & " " & _proc.StartInfo.Arguments
@@ -156,7 +155,7 @@ Public MustInherit Class procContextBase
         End If
 
         Dim uname As String
-        uname = _envs.data("username")
+        uname = _envs.data(defenvname.username)
         ' Credentials are applied only when a username is stored. The password is copied character
         ' by character into a SecureString, and an empty password gives an empty one.
         If Not isemptystring(uname) Then
@@ -169,7 +168,7 @@ Public MustInherit Class procContextBase
             password = New System.Security.SecureString()
 
             Dim spassword As String
-            spassword = _envs.data("password")
+            spassword = _envs.data(defenvname.password)
             For i = 0 To strlen(spassword) - 1
                 password.AppendChar(spassword(i))
             Next
@@ -177,7 +176,7 @@ Public MustInherit Class procContextBase
             _proc.StartInfo.Password = password
 
             Dim domain As String
-            domain = _envs.data("domain")
+            domain = _envs.data(defenvname.domain)
             _proc.StartInfo.Domain = domain
         End If
 
@@ -206,7 +205,7 @@ Public MustInherit Class procContextBase
 
         ' The priority can only be set after Start, because PriorityClass needs a running process.
         Dim priority As String
-        priority = _envs.data("process_priority")
+        priority = _envs.data(defenvname.processPriority)
         _proc.PriorityClass = processPriority(priority)
 
         ' The stream threads start last, once the process is running with its streams redirected.
@@ -230,7 +229,7 @@ Public MustInherit Class procContextBase
                     ' io handle.
                     _iohandle_outputReceive(
                         "kill process by user input [ctrl+Q]" & newline.newline.incode(), False)
-                    _process.closeProcess(_proc, 30000, True)
+                    _process.closeProcess(_proc, defaultCloseProcessWaittime, True)
                 Else
                     finishoutput()
                 End If

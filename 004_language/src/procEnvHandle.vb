@@ -145,7 +145,6 @@ Public Class procEnvHandle
         If (exited) Then _lastInput &= ControlChars.Lf
 
         Dim index As Integer
-        index = 0
         index = _lastInput.IndexOf(ControlChars.Lf)
 
         While (index <> -1)

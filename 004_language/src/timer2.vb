@@ -218,7 +218,6 @@ Public Class timer2
         SyncLock removequeue
             While Not removequeue.empty
                 ''remove guid from calls.
-                removeGuid = Nothing
                 removeGuid = removequeue.front
                 removequeue.pop()
 
