@@ -84,7 +84,6 @@ Public Module base
                 Dim constructor() As System.Reflection.ConstructorInfo = Nothing
                 Dim constructorparamemter() As Object = Nothing
 
-                constructor = Nothing
                 constructor = t.GetConstructors()
                 If (constructor IsNot Nothing) AndAlso (constructor.Length > 0) Then
                     ReDim constructorparamemter(constructor(0).GetParameters().Length - 1)
