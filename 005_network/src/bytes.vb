@@ -20,8 +20,7 @@ Public Class bytes
     End Sub
 
     Public Sub New(ByVal value() As Byte, ByVal index As Integer, ByVal length As Integer)
-        ' The Integer index and length are widened to Long for the base constructor.
-        MyBase.New(value, CLng(index), CLng(length))
+        MyBase.New(value, index, length)
     End Sub
 
     ''' <summary>
