@@ -5,14 +5,14 @@ Public Class stornode
   Implements storageInterface
   Implements IComparable
   ''' <summary>
-  ''' 60 * 1000 = 60000. It is passed as holdTime on every remote call.
+  ''' 60000. It is passed as holdTime on every remote call.
   ''' </summary>
-  Public holdTime As Long = 60 * 1000
+  Public holdTime As Long = talkTime.room2node.holdtime
   ''' <summary>
-  ''' 60 * 1000 * 80 = 4800000. It is passed as liveTime on every remote call.
+  ''' 4800000. It is passed as liveTime on every remote call.
   ''' </summary>
-  Public liveTime As Long = 60 * 1000 * 80
-  Public maxTalkCount As Integer = 64
+  Public liveTime As Long = talkTime.room2node.livetime
+  Public maxTalkCount As Integer = configNaming.storoom.defaultValue.machineTalkCount
   Public host As String = Nothing
   Public port As Integer = 0
   Protected closeSignal As Boolean = False
@@ -103,9 +103,9 @@ Public Class stornode
     Dim talk As tcpTalk = Nothing
     Dim index As Integer = 0
     If nexttalk(talk, index) Then
-      ' True only when storclient returns -1. Every remote call below follows this rule and always
-      ' gives its connection back before returning.
-      Dim ret As Boolean = (storclient.storclient.delete(talk, host, port, key, holdTime, liveTime) = -1)
+      ' True only when storclient returns success. Every remote call below follows this rule and
+      ' always gives its connection back before returning.
+      Dim ret As Boolean = (storclient.storclient.delete(talk, host, port, key, holdTime, liveTime) = returnValue.success)
       finishtalk(talk, index)
       Return ret
     End If
@@ -115,7 +115,7 @@ Public Class stornode
     Dim talk As tcpTalk = Nothing
     Dim index As Integer = 0
     If nexttalk(talk, index) Then
-      Dim ret As Boolean = (storclient.storclient.empty(talk, host, port, holdTime, liveTime) = -1)
+      Dim ret As Boolean = (storclient.storclient.empty(talk, host, port, holdTime, liveTime) = returnValue.success)
       finishtalk(talk, index)
       Return ret
     End If
@@ -125,7 +125,7 @@ Public Class stornode
     Dim talk As tcpTalk = Nothing
     Dim index As Integer = 0
     If nexttalk(talk, index) Then
-      Dim ret As Boolean = (storclient.storclient.full(talk, host, port, holdTime, liveTime) = -1)
+      Dim ret As Boolean = (storclient.storclient.full(talk, host, port, holdTime, liveTime) = returnValue.success)
       finishtalk(talk, index)
       Return ret
     End If
@@ -135,7 +135,7 @@ Public Class stornode
     Dim talk As tcpTalk = Nothing
     Dim index As Integer = 0
     If nexttalk(talk, index) Then
-      Dim ret As Boolean = (storclient.storclient.health(talk, host, port, holdTime, liveTime) = -1)
+      Dim ret As Boolean = (storclient.storclient.health(talk, host, port, holdTime, liveTime) = returnValue.success)
       finishtalk(talk, index)
       Return ret
     End If
@@ -145,7 +145,7 @@ Public Class stornode
     Dim talk As tcpTalk = Nothing
     Dim index As Integer = 0
     If nexttalk(talk, index) Then
-      Dim ret As Boolean = (storclient.storclient.list(talk, host, port, keys, holdTime, liveTime) = -1)
+      Dim ret As Boolean = (storclient.storclient.list(talk, host, port, keys, holdTime, liveTime) = returnValue.success)
       finishtalk(talk, index)
       Return ret
     End If
@@ -155,7 +155,7 @@ Public Class stornode
     Dim talk As tcpTalk = Nothing
     Dim index As Integer = 0
     If nexttalk(talk, index) Then
-      Dim ret As Boolean = (storclient.storclient.modify(talk, host, port, key, buff, holdTime, liveTime) = -1)
+      Dim ret As Boolean = (storclient.storclient.modify(talk, host, port, key, buff, holdTime, liveTime) = returnValue.success)
       finishtalk(talk, index)
       Return ret
     End If
@@ -168,7 +168,7 @@ Public Class stornode
     Dim talk As tcpTalk = Nothing
     Dim index As Integer = 0
     If nexttalk(talk, index) Then
-      Dim ret As Boolean = (storclient.storclient.read(talk, host, port, key, buff, holdTime, liveTime) = -1)
+      Dim ret As Boolean = (storclient.storclient.read(talk, host, port, key, buff, holdTime, liveTime) = returnValue.success)
       finishtalk(talk, index)
       Return ret
     End If
@@ -178,7 +178,7 @@ Public Class stornode
     Dim talk As tcpTalk = Nothing
     Dim index As Integer = 0
     If nexttalk(talk, index) Then
-      Dim ret As Boolean = (storclient.storclient.retire(talk, host, port, holdTime, liveTime) = -1)
+      Dim ret As Boolean = (storclient.storclient.retire(talk, host, port, holdTime, liveTime) = returnValue.success)
       finishtalk(talk, index)
       Return ret
     End If
@@ -188,7 +188,7 @@ Public Class stornode
     Dim talk As tcpTalk = Nothing
     Dim index As Integer = 0
     If nexttalk(talk, index) Then
-      Dim ret As Boolean = (storclient.storclient.seek(talk, host, port, key, holdTime, liveTime) = -1)
+      Dim ret As Boolean = (storclient.storclient.seek(talk, host, port, key, holdTime, liveTime) = returnValue.success)
       finishtalk(talk, index)
       Return ret
     End If
@@ -198,7 +198,7 @@ Public Class stornode
     Dim talk As tcpTalk = Nothing
     Dim index As Integer = 0
     If nexttalk(talk, index) Then
-      Dim ret As Boolean = (storclient.storclient.write(talk, host, port, key, buff, holdTime, liveTime) = -1)
+      Dim ret As Boolean = (storclient.storclient.write(talk, host, port, key, buff, holdTime, liveTime) = returnValue.success)
       finishtalk(talk, index)
       Return ret
     End If
@@ -208,7 +208,7 @@ Public Class stornode
     Dim talk As tcpTalk = Nothing
     Dim index As Integer = 0
     If nexttalk(talk, index) Then
-      Dim ret As Boolean = (storclient.storclient.status(talk, host, port, allSlicesCount, unhealthSlicesCount, holdTime, liveTime) = -1)
+      Dim ret As Boolean = (storclient.storclient.status(talk, host, port, allSlicesCount, unhealthSlicesCount, holdTime, liveTime) = returnValue.success)
       finishtalk(talk, index)
       Return ret
     End If
@@ -218,7 +218,7 @@ Public Class stornode
     Dim talk As tcpTalk = Nothing
     Dim index As Integer = 0
     If nexttalk(talk, index) Then
-      Dim ret As Boolean = (storclient.storclient.capacity(talk, host, port, cap, holdTime, liveTime) = -1)
+      Dim ret As Boolean = (storclient.storclient.capacity(talk, host, port, cap, holdTime, liveTime) = returnValue.success)
       finishtalk(talk, index)
       Return ret
     End If
@@ -228,7 +228,7 @@ Public Class stornode
     Dim talk As tcpTalk = Nothing
     Dim index As Integer = 0
     If nexttalk(talk, index) Then
-      Dim ret As Boolean = (storclient.storclient.valuesize(talk, host, port, size, holdTime, liveTime) = -1)
+      Dim ret As Boolean = (storclient.storclient.valuesize(talk, host, port, size, holdTime, liveTime) = returnValue.success)
       finishtalk(talk, index)
       Return ret
     End If
@@ -238,7 +238,7 @@ Public Class stornode
     Dim talk As tcpTalk = Nothing
     Dim index As Integer = 0
     If nexttalk(talk, index) Then
-      Dim ret As Boolean = (storclient.storclient.sizeof(talk, host, port, key, size, holdTime, liveTime) = -1)
+      Dim ret As Boolean = (storclient.storclient.sizeof(talk, host, port, key, size, holdTime, liveTime) = returnValue.success)
       finishtalk(talk, index)
       Return ret
     End If
