@@ -89,7 +89,7 @@ Public Function list(ByRef talk As tcpTalk, ByVal host As String, ByVal port As 
                             For index As ULong = 2 To count + 1
                                 assert(l.push_back(talk.receiveData.take(Of String)(index)), "l.push_back returns false.")
                             Next
-                            Return True
+                            Return returnValue.success
                         End If
                     Else
                         raiseError("storserver returns no uint64 for keycount.", errorHandle.errorType.system, ChrW(0), False, 0)
@@ -174,7 +174,7 @@ Public Function status(ByRef talk As tcpTalk, ByVal host As String, ByVal port A
                     If convertor.touint64(str, allSlicesCount, 10) Then
                         str = talk.receiveData.take(Of String)(2)
                         If convertor.touint64(str, unhealthSlicesCount, 10) Then
-                            Return True
+                            Return returnValue.success
                         Else
                             raiseError("storserver returns no uint64 for unhealth_slices_count.", errorHandle.errorType.system, ChrW(0), False, 0)
                             Return returnValue.[false]
@@ -250,7 +250,7 @@ Public Function capacity(ByRef talk As tcpTalk, ByVal host As String, ByVal port
                     Dim str As String = Nothing
                     str = talk.receiveData.take(Of String)(1)
                     If convertor.touint64(str, cap, 10) Then
-                        Return True
+                        Return returnValue.success
                     Else
                         raiseError("storserver returns no uint64 for capacity.", errorHandle.errorType.system, ChrW(0), False, 0)
                         Return returnValue.[false]
@@ -323,7 +323,7 @@ Public Function valuesize(ByRef talk As tcpTalk, ByVal host As String, ByVal por
                     Dim str As String = Nothing
                     str = talk.receiveData.take(Of String)(1)
                     If convertor.touint64(str, size, 10) Then
-                        Return True
+                        Return returnValue.success
                     Else
                         raiseError("storserver returns no uint64 for size.", errorHandle.errorType.system, ChrW(0), False, 0)
                         Return returnValue.[false]
@@ -386,7 +386,7 @@ Public Function seek(ByRef talk As tcpTalk, ByVal host As String, ByVal port As 
             Return returnValue.[false]
         Else
             If strsame(talk.receiveData.take(Of String)(0), "suc", False) Then
-                Return True
+                Return returnValue.success
             Else
                 ' A non-success status returns returnValue.[false] without calling raiseError,
                 ' unlike list, status, capacity, valuesize, read and sizeof.
@@ -452,7 +452,7 @@ Public Function read(ByRef talk As tcpTalk, ByVal host As String, ByVal port As 
                     ' take(1, buff) fills the ByRef buff from the second reply field. A False from
                     ' it is reported as a system error, not a program error.
                     If talk.receiveData.take(1, buff) Then
-                        Return True
+                        Return returnValue.success
                     Else
                         raiseError("talk.receiveData.take(1,buff) returns false.", errorHandle.errorType.system, ChrW(0), False, 0)
                         Return returnValue.[false]
@@ -526,7 +526,7 @@ Public Function modify(ByRef talk As tcpTalk, ByVal host As String, ByVal port A
                 Return returnValue.[false]
             Else
                 If strsame(talk.receiveData.take(Of String)(0), "suc", False) Then
-                    Return True
+                    Return returnValue.success
                 Else
                     Return returnValue.[false]
                 End If
@@ -589,7 +589,7 @@ Public Function delete(ByRef talk As tcpTalk, ByVal host As String, ByVal port A
             Return returnValue.[false]
         Else
             If strsame(talk.receiveData.take(Of String)(0), "suc", False) Then
-                Return True
+                Return returnValue.success
             Else
                 Return returnValue.[false]
             End If
@@ -648,7 +648,7 @@ Public Function write(ByRef talk As tcpTalk, ByVal host As String, ByVal port As
                 Return returnValue.[false]
             Else
                 If strsame(talk.receiveData.take(Of String)(0), "suc", False) Then
-                    Return True
+                    Return returnValue.success
                 Else
                     Return returnValue.[false]
                 End If
@@ -710,7 +710,7 @@ Public Function open(ByRef talk As tcpTalk, ByVal host As String, ByVal port As 
             Return returnValue.[false]
         Else
             If strsame(talk.receiveData.take(Of String)(0), "suc", False) Then
-                Return True
+                Return returnValue.success
             Else
                 Return returnValue.[false]
             End If
@@ -765,7 +765,7 @@ Public Function close(ByRef talk As tcpTalk, ByVal host As String, ByVal port As
             Return returnValue.[false]
         Else
             If strsame(talk.receiveData.take(Of String)(0), "suc", False) Then
-                Return True
+                Return returnValue.success
             Else
                 Return returnValue.[false]
             End If
@@ -820,7 +820,7 @@ Public Function full(ByRef talk As tcpTalk, ByVal host As String, ByVal port As 
             Return returnValue.[false]
         Else
             If strsame(talk.receiveData.take(Of String)(0), "suc", False) Then
-                Return True
+                Return returnValue.success
             Else
                 Return returnValue.[false]
             End If
@@ -876,7 +876,7 @@ Public Function health(ByRef talk As tcpTalk, ByVal host As String, ByVal port A
             Return returnValue.[false]
         Else
             If strsame(talk.receiveData.take(Of String)(0), "suc", False) Then
-                Return True
+                Return returnValue.success
             Else
                 Return returnValue.[false]
             End If
@@ -931,7 +931,7 @@ Public Function retire(ByRef talk As tcpTalk, ByVal host As String, ByVal port A
             Return returnValue.[false]
         Else
             If strsame(talk.receiveData.take(Of String)(0), "suc", False) Then
-                Return True
+                Return returnValue.success
             Else
                 Return returnValue.[false]
             End If
@@ -986,7 +986,7 @@ Public Function empty(ByRef talk As tcpTalk, ByVal host As String, ByVal port As
             Return returnValue.[false]
         Else
             If strsame(talk.receiveData.take(Of String)(0), "suc", False) Then
-                Return True
+                Return returnValue.success
             Else
                 Return returnValue.[false]
             End If
@@ -1050,7 +1050,7 @@ Public Function sizeof(ByRef talk As tcpTalk, ByVal host As String, ByVal port A
                     Dim str As String = Nothing
                     str = talk.receiveData.take(Of String)(1)
                     If convertor.touint64(str, size, 10) Then
-                        Return True
+                        Return returnValue.success
                     Else
                         ' This message names the key rather than the host and port.
                         raiseError("storserver returns no uint64 for sizeof " & key, errorHandle.errorType.system, ChrW(0), False, 0)
