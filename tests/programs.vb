@@ -1,4 +1,5 @@
 Imports System.IO
+Imports client = storoomc.storclient.storclient
 Imports System.Net.Sockets
 
 ''' <summary>
@@ -94,6 +95,11 @@ Public Module programs
         End If
         Dim p As Process = start("storoom", folder, ini)
         Check.True(listening(port), "room did not listen on " + CStr(port))
+        ' The room counts each node unhealthy until its cleaner has checked it, and writes to none of
+        ' them until then.
+        Dim all, unhealthy As ULong
+        Check.True(eventually(Function() client.status(host, port, all, unhealthy) = returnValue.success AndAlso unhealthy = 0UL),
+                   "room on " + CStr(port) + " did not find its nodes healthy")
         Return p
     End Function
 
